@@ -101,7 +101,7 @@ Public Class clsFinacleConnector
         ' In Production the live result replaces the empty document created above, and the save to
         ' the database happens inside the send method.
         If CommonLib.clsStaticParameter.DeploymentMode = DeploymentMode.Production Then
-            xmlDocFinacleResponse = FinacleSendReceiveWithStageName(xmlDocFinacleRequest, iRequest_Id, xmlFinacleDefaultParam, stagename) 'Adding the XMLResponse Name to load file in Stage 1
+            xmlDocFinacleResponse = FinacleSendReceiveWithStageName(xmlDocFinacleRequest, iRequest_Id, xmlFinacleDefaultParam, stagename, requestxmltype) 'Adding the XMLResponse Name to load file in Stage 1
         ElseIf CommonLib.clsStaticParameter.DeploymentMode = DeploymentMode.Testing Then
         ElseIf CommonLib.clsStaticParameter.DeploymentMode = DeploymentMode.Stub Then
             Dim setDBUpdate As New CommonLib.clsDBUpdate()
@@ -134,7 +134,7 @@ Public Class clsFinacleConnector
 
         Dim xmlDocFinacleResponse As New Xml.XmlDocument()
         If CommonLib.clsStaticParameter.DeploymentMode = DeploymentMode.Production Then
-            xmlDocFinacleResponse = FinacleSendReceiveWithStageNameClientCreation(xmlDocFinacleRequest, iRequest_Id, xmlFinacleDefaultParam, stagename) 'Adding the XMLResponse Name to load file in Stage 1
+            xmlDocFinacleResponse = FinacleSendReceiveWithStageNameClientCreation(xmlDocFinacleRequest, iRequest_Id, xmlFinacleDefaultParam, stagename, requestxmltype) 'Adding the XMLResponse Name to load file in Stage 1
         ElseIf CommonLib.clsStaticParameter.DeploymentMode = DeploymentMode.Testing Then
         ElseIf CommonLib.clsStaticParameter.DeploymentMode = DeploymentMode.Stub Then
             Dim setDBUpdate As New CommonLib.clsDBUpdate()
@@ -144,7 +144,7 @@ Public Class clsFinacleConnector
                     setDBUpdate.SaveRequestResponseXML(iRequest_Id, 3, xmlDocFinacleResponse.InnerXml)
                 Case 2
                     ' Stage 2 uses the client-creation stub file and saves it under the caller's
-                    ' requestxmltype. In Production, stage 2 saves under code 5 instead.
+                    ' requestxmltype, as Production does.
                     xmlDocFinacleResponse.Load(CommonLib.clsStaticParameter.PathReqRespFolder_Stub & "ClientCreation_Response2.xml")
                     setDBUpdate.SaveRequestResponseXML(iRequest_Id, requestxmltype, xmlDocFinacleResponse.InnerXml)
             End Select
@@ -208,7 +208,7 @@ Public Class clsFinacleConnector
     ''' Web-service call for client creation. It posts the request, takes the payload out of the
     ''' SOAP reply, saves it according to the stage and returns it as a new document.
     ''' </summary>
-    Private Function FinacleSendReceiveWithStageNameClientCreation(ByVal xmlDocFinacleRequest As Xml.XmlDocument, ByVal iRequest_ID As Integer, ByVal xmlFinacleDefaultParam As Xml.XmlDocument, ByVal stagename As Integer) As Xml.XmlDocument
+    Private Function FinacleSendReceiveWithStageNameClientCreation(ByVal xmlDocFinacleRequest As Xml.XmlDocument, ByVal iRequest_ID As Integer, ByVal xmlFinacleDefaultParam As Xml.XmlDocument, ByVal stagename As Integer, ByVal requestxmltype As Integer) As Xml.XmlDocument
 
         Dim xmlDocFinacleResponse As New Xml.XmlDocument()
         Dim setDBUpdate As New CommonLib.clsDBUpdate()
@@ -236,13 +236,13 @@ Public Class clsFinacleConnector
             End If
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("FinacleSendReceiveWithStageNameClientCreation after format: ", "strResponse" & strResponse, 0, "", "", "", "")
 
-            ' Stage 1 saves under code 3 and stage 2 under code 5. Any other stage saves nothing
-            ' but still parses and returns the reply.
+            ' Stage 1 saves under code 3 and stage 2 under the caller's requestxmltype. Any other
+            ' stage saves nothing but still parses and returns the reply.
             Select Case stagename
                 Case 1
                     setDBUpdate.SaveRequestResponseXML(iRequest_ID, 3, strResponse)
                 Case 2
-                    setDBUpdate.SaveRequestResponseXML(iRequest_ID, 5, strResponse)
+                    setDBUpdate.SaveRequestResponseXML(iRequest_ID, requestxmltype, strResponse)
             End Select
             ' The saved string is parsed again here. A payload with more than one root element, or
             ' with only text, makes LoadXml throw after the save has already happened.
@@ -258,7 +258,7 @@ Public Class clsFinacleConnector
     ''' Client-information version of the web-service call. It is the same as the client-creation
     ''' version except that it adds stage 3.
     ''' </summary>
-    Private Function FinacleSendReceiveWithStageName(ByVal xmlDocFinacleRequest As Xml.XmlDocument, ByVal iRequest_ID As Integer, ByVal xmlFinacleDefaultParam As Xml.XmlDocument, ByVal stagename As Integer) As Xml.XmlDocument
+    Private Function FinacleSendReceiveWithStageName(ByVal xmlDocFinacleRequest As Xml.XmlDocument, ByVal iRequest_ID As Integer, ByVal xmlFinacleDefaultParam As Xml.XmlDocument, ByVal stagename As Integer, ByVal requestxmltype As Integer) As Xml.XmlDocument
 
         Dim xmlDocFinacleResponse As New Xml.XmlDocument()
         Dim setDBUpdate As New CommonLib.clsDBUpdate()
@@ -281,12 +281,12 @@ Public Class clsFinacleConnector
             End If
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("FinacleSendReceiveWithStageName after format: ", "strResponse" & strResponse, 0, "", "", "", "")
 
-            ' Stages 1 and 3 both save under code 3, and stage 2 saves under code 5.
+            ' Stages 1 and 3 both save under code 3, and stage 2 under the caller's requestxmltype.
             Select Case stagename
                 Case 1
                     setDBUpdate.SaveRequestResponseXML(iRequest_ID, 3, strResponse)
                 Case 2
-                    setDBUpdate.SaveRequestResponseXML(iRequest_ID, 5, strResponse)
+                    setDBUpdate.SaveRequestResponseXML(iRequest_ID, requestxmltype, strResponse)
                 Case 3
                     setDBUpdate.SaveRequestResponseXML(iRequest_ID, 3, strResponse)
             End Select

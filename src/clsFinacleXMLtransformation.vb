@@ -876,9 +876,8 @@ Public Class clsFinacleXMLtransformation
 
                 AddXMLNode(xmlDocIntegraResponse, elementRootData, "Status", "S")
                 AddXMLNode(xmlDocIntegraResponse, elementRootData, "ErrorDesc", strErrorDescriptionText.Trim())
-                ' PanNo takes the InnerText of the whole reply document, which is the concatenated
-                ' text of every element in it.
-                AddXMLNode(xmlDocIntegraResponse, elementRootData, "PanNo", xmlDocFinacleResponse.InnerText)
+                ' PanNo takes the text of the reply's PanNo element.
+                AddXMLNode(xmlDocIntegraResponse, elementRootData, "PanNo", xmlDocFinacleResponse.GetElementsByTagName("PanNo").Item(0).InnerText)
             Else
                 AddXMLNode(xmlDocIntegraResponse, elementRootData, "Status", "F")
                 AddXMLNode(xmlDocIntegraResponse, elementRootData, "ErrorDesc", strErrorDescriptionText)

@@ -1,0 +1,56 @@
+' Socket jobs through RequesXmlTransformation against the database and the core-banking stand-in.
+Imports Npgsql
+
+Public Class SocketJobTests
+
+    Shared Sub New()
+        StandInHosts.StandIn.Start()
+    End Sub
+
+    Private Shared Function Example(ByVal strName As String) As String
+        Return IO.File.ReadAllText("../../../../examples/" & strName)
+    End Function
+
+    <Fact>
+    Public Sub BalanceAddsTheTwoBalances()
+        Dim xmlAnswer As XmlDocument = Run(3, NewRequest(3), Example("3_AccountBalance.xml"))
+        Assert.Equal("S", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
+        Assert.Equal("13000.00", xmlAnswer.SelectSingleNode("/*/Data/FreeBalance").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub PanLookupAnswersThePanAlone()
+        Dim xmlAnswer As XmlDocument = Run(76, NewRequest(76), Example("76_CheckPanNoByBankAcc.xml"))
+        Assert.Equal("ABCDE1234F", xmlAnswer.SelectSingleNode("/*/Data/PanNo").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub TransferDebitsAndSetsThePaymentStatus()
+        Dim iRequest_Id As Integer = NewRequest(6)
+        Scalar("DELETE FROM AMC_Orders WHERE Orderno = 5001; INSERT INTO AMC_Orders VALUES (5001, '000107654321', '', @r, NULL)", New NpgsqlParameter("r", iRequest_Id))
+        Dim xmlAnswer As XmlDocument = Run(6, iRequest_Id, Example("6_Transfer_MF.xml"))
+        Assert.Equal("S", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
+        Assert.Equal(iRequest_Id.ToString().PadLeft(12, "0"c), xmlAnswer.SelectSingleNode("/*/Data/RefNo").InnerText)
+        Assert.Equal("S", CStr(Scalar("SELECT Payment_Status FROM AMC_Orders WHERE Orderno = 5001")))
+    End Sub
+
+    <Fact>
+    Public Sub UnknownAccountAnswersItsSeededDescription()
+        Dim xmlAnswer As XmlDocument = Run(3, NewRequest(3), "<Request><Data><CustId>X</CustId><AccountNo>999999999999</AccountNo></Data></Request>")
+        Assert.Equal("F", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
+        Assert.Equal("Invalid account number", xmlAnswer.SelectSingleNode("/*/Data/ErrorDesc").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub HostNotListeningAnswersCommunicationFailed()
+        StandInHosts.StandIn.Stop()
+        Try
+            Dim xmlAnswer As XmlDocument = Run(3, NewRequest(3), Example("3_AccountBalance.xml"))
+            Assert.Equal("F", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
+            Assert.Equal("Finacle " & CStr(Scalar("SELECT ErrorDesc FROM Error_Codes WHERE RespCode = 'CommunicationFailed'")), xmlAnswer.SelectSingleNode("/*/Data/ErrorDesc").InnerText)
+        Finally
+            StandInHosts.StandIn.Start()
+        End Try
+    End Sub
+
+End Class

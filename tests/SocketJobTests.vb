@@ -54,3 +54,21 @@ Public Class SocketJobTests
     End Sub
 
 End Class
+
+Public Class KycJobTests
+
+    Shared Sub New()
+        Dim objSocketJobs As New SocketJobTests
+    End Sub
+
+    <Fact>
+    Public Sub RegisteredPanUnderTheSecondNodeAnswersItsKycStatus()
+        Dim iRequest_Id As Integer = NewRequest(73)
+        Dim xmlAnswer As XmlDocument = Run(73, iRequest_Id, IO.File.ReadAllText("../../../../examples/73_KYCStatusCheck.xml"), "ClientPAN,PAN")
+        Assert.Equal("S", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
+        Assert.Equal("KYC01", xmlAnswer.SelectSingleNode("/*/Data/KYCStatusCode").InnerText)
+        Assert.NotNull(StoredXml(iRequest_Id, 2))
+        Assert.NotNull(StoredXml(iRequest_Id, 3))
+    End Sub
+
+End Class

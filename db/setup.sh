@@ -19,4 +19,4 @@ fi
 if [ "$(as_postgres "-c \"SELECT 1 FROM pg_database WHERE datname = 'finacleintegration'\"")" != "1" ]; then
     as_postgres "-c 'CREATE DATABASE finacleintegration OWNER finacle'"
 fi
-PGPASSWORD=finacle psql -h 127.0.0.1 -U finacle -d finacleintegration -v ON_ERROR_STOP=1 -q -f FinacleIntegration.sql
+PGPASSWORD=finacle PGOPTIONS='-c client_min_messages=warning' psql -h 127.0.0.1 -U finacle -d finacleintegration -v ON_ERROR_STOP=1 -q -f FinacleIntegration.sql

@@ -29,6 +29,20 @@ Public Module Db
         Return CStr(Scalar("SELECT XMLText FROM Request_XML WHERE Request_ID = @r AND Request_XML_Type = @t", New NpgsqlParameter("r", iRequest_Id), New NpgsqlParameter("t", iType)))
     End Function
 
+    Private bStandInStarted As Boolean
+
+    ''' <summary>Starts the stand-in hosts once for every test class that needs them.</summary>
+    Public Sub UseStandIn()
+        If Not bStandInStarted Then
+            StandInHosts.StandIn.Start()
+            bStandInStarted = True
+        End If
+    End Sub
+
+    Public Function Example(ByVal strName As String) As String
+        Return IO.File.ReadAllText("../../../../examples/" & strName)
+    End Function
+
     Public Function Run(ByVal iInterface As Integer, ByVal iRequest_Id As Integer, ByVal strRequest As String, Optional ByVal strNodes As String = "") As XmlDocument
         Dim xmlDoc As New XmlDocument
         xmlDoc.LoadXml(strRequest)
@@ -42,7 +56,7 @@ Public Class BuildTests
     <Fact>
     Public Sub InvalidInterfaceAnswersStatusFAndClosesTheRequest()
         Dim iRequest_Id As Integer = NewRequest(74)
-        Dim xmlAnswer As XmlDocument = Run(74, iRequest_Id, IO.File.ReadAllText("../../../../examples/74_FetchInstruction.xml"))
+        Dim xmlAnswer As XmlDocument = Run(74, iRequest_Id, Example("74_FetchInstruction.xml"))
         Assert.Equal("F", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
         Assert.Equal("You are calling invalid Interface.", xmlAnswer.SelectSingleNode("/*/Data/ErrorDesc").InnerText)
         Assert.Equal(xmlAnswer.InnerXml, StoredXml(iRequest_Id, 1))

@@ -4,12 +4,8 @@ Imports Npgsql
 Public Class SocketJobTests
 
     Shared Sub New()
-        StandInHosts.StandIn.Start()
+        UseStandIn()
     End Sub
-
-    Private Shared Function Example(ByVal strName As String) As String
-        Return IO.File.ReadAllText("../../../../examples/" & strName)
-    End Function
 
     <Fact>
     Public Sub BalanceAddsTheTwoBalances()
@@ -58,13 +54,13 @@ End Class
 Public Class KycJobTests
 
     Shared Sub New()
-        Dim objSocketJobs As New SocketJobTests
+        UseStandIn()
     End Sub
 
     <Fact>
     Public Sub RegisteredPanUnderTheSecondNodeAnswersItsKycStatus()
         Dim iRequest_Id As Integer = NewRequest(73)
-        Dim xmlAnswer As XmlDocument = Run(73, iRequest_Id, IO.File.ReadAllText("../../../../examples/73_KYCStatusCheck.xml"), "ClientPAN,PAN")
+        Dim xmlAnswer As XmlDocument = Run(73, iRequest_Id, Example("73_KYCStatusCheck.xml"), "ClientPAN,PAN")
         Assert.Equal("S", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
         Assert.Equal("KYC01", xmlAnswer.SelectSingleNode("/*/Data/KYCStatusCode").InnerText)
         Assert.NotNull(StoredXml(iRequest_Id, 2))

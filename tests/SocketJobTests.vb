@@ -67,4 +67,20 @@ Public Class KycJobTests
         Assert.NotNull(StoredXml(iRequest_Id, 3))
     End Sub
 
+    <Fact>
+    Public Sub UnknownPanAnswersTheSeededNotFoundDescription()
+        Dim xmlAnswer As XmlDocument = Run(73, NewRequest(73), "<Request><Data><PAN>ZZZZZ0000Z</PAN></Data></Request>", "PAN")
+        Assert.Equal("F", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
+        Assert.Equal(CStr(Scalar("SELECT ErrorDesc FROM Error_Codes WHERE RespCode = 'KYC404'")), xmlAnswer.SelectSingleNode("/*/Data/ErrorDesc").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub NoPanAnswersStatusFAndSendsNothing()
+        Dim iRequest_Id As Integer = NewRequest(73)
+        Dim xmlAnswer As XmlDocument = Run(73, iRequest_Id, Example("73_KYCStatusCheck.xml"), "ClientPAN")
+        Assert.Equal("F", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
+        Assert.Contains("ClientPAN", xmlAnswer.SelectSingleNode("/*/Data/ErrorDesc").InnerText)
+        Assert.Null(StoredXml(iRequest_Id, 2))
+    End Sub
+
 End Class

@@ -20,14 +20,60 @@ Public Class SocketJobTests
         Assert.Equal("ABCDE1234F", xmlAnswer.SelectSingleNode("/*/Data/PanNo").InnerText)
     End Sub
 
-    <Fact>
-    Public Sub TransferDebitsAndSetsThePaymentStatus()
+    Private Function FreeBalance(ByVal strAccountNo As String) As Decimal
+        Dim xmlAnswer As XmlDocument = Run(3, NewRequest(3), "<Request><Data><CustId>C</CustId><AccountNo>" & strAccountNo & "</AccountNo></Data></Request>")
+        Return Decimal.Parse(xmlAnswer.SelectSingleNode("/*/Data/FreeBalance").InnerText, Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    Private Function Transfer(ByVal iOrderno As Integer, ByVal strChannelAccount As String, ByVal strAmcAccount As String, ByVal strRequest As String) As XmlDocument
         Dim iRequest_Id As Integer = NewRequest(6)
-        Scalar("DELETE FROM AMC_Orders WHERE Orderno = 5001; INSERT INTO AMC_Orders VALUES (5001, '000107654321', '', @r, NULL)", New NpgsqlParameter("r", iRequest_Id))
-        Dim xmlAnswer As XmlDocument = Run(6, iRequest_Id, Example("6_Transfer_MF.xml"))
-        Assert.Equal("S", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
-        Assert.Equal(iRequest_Id.ToString().PadLeft(12, "0"c), xmlAnswer.SelectSingleNode("/*/Data/RefNo").InnerText)
-        Assert.Equal("S", CStr(Scalar("SELECT Payment_Status FROM AMC_Orders WHERE Orderno = 5001")))
+        Scalar("DELETE FROM AMC_Orders WHERE Orderno = @o; INSERT INTO AMC_Orders VALUES (@o, @c, @a, @r, NULL)",
+               New NpgsqlParameter("o", iOrderno), New NpgsqlParameter("c", strChannelAccount), New NpgsqlParameter("a", strAmcAccount), New NpgsqlParameter("r", iRequest_Id))
+        Dim xmlAnswer As XmlDocument = Run(6, iRequest_Id, strRequest)
+        Assert.Equal(xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText, CStr(Scalar("SELECT Payment_Status FROM AMC_Orders WHERE Orderno = @o", New NpgsqlParameter("o", iOrderno))))
+        If xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText = "S" Then
+            Assert.Equal(iRequest_Id.ToString().PadLeft(12, "0"c), xmlAnswer.SelectSingleNode("/*/Data/RefNo").InnerText)
+        End If
+        Return xmlAnswer
+    End Function
+
+    <Fact>
+    Public Sub MfTransferDebitsTheRequestAccount()
+        Dim decBefore As Decimal = FreeBalance("000107654321")
+        Assert.Equal("S", Transfer(5001, "000101234567", "", Example("6_Transfer_MF.xml")).SelectSingleNode("/*/Data/Status").InnerText)
+        Assert.Equal(decBefore - 250.5D, FreeBalance("000107654321"))
+    End Sub
+
+    <Fact>
+    Public Sub MfAmcTransferDebitsTheOrdersSchemeAccount()
+        Dim decBefore As Decimal = FreeBalance("000107654321")
+        Assert.Equal("S", Transfer(5002, "000101234567", "000107654321", Example("6_Transfer_MF-AMC.xml")).SelectSingleNode("/*/Data/Status").InnerText)
+        Assert.Equal(decBefore - 100D, FreeBalance("000107654321"))
+    End Sub
+
+    <Fact>
+    Public Sub TransferAboveTheBalanceAnswersInsufficientFunds()
+        Dim xmlAnswer As XmlDocument = Transfer(5003, "000101234567", "", Example("6_Transfer_MF.xml").Replace("250.50", "99999.00"))
+        Assert.Equal("F", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
+        Assert.Equal("Insufficient funds", xmlAnswer.SelectSingleNode("/*/Data/ErrorDesc").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub NomineeAndMobileNumberAnswerTheHostsReply()
+        Assert.Equal("Asha Rao", Run(78, NewRequest(78), Example("78_NomineeInfo.xml")).SelectSingleNode("/XML/NomineeName").InnerText)
+        Assert.Equal("9800000001", Run(81, NewRequest(81), Example("81_FetchMobileNoforOTP.xml")).SelectSingleNode("/XML/MobileNo").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub StubModeAnswersFromTheRequestsResponseFile()
+        CommonLib.clsStaticParameter.DeploymentMode = 0
+        Try
+            Dim iRequest_Id As Integer = NewRequest(3, "AccountBalance_Response.xml")
+            Assert.Equal("5250.00", Run(3, iRequest_Id, Example("3_AccountBalance.xml")).SelectSingleNode("/*/Data/FreeBalance").InnerText)
+            Assert.Contains("+000000500000", StoredXml(iRequest_Id, 3))
+        Finally
+            CommonLib.clsStaticParameter.DeploymentMode = 2
+        End Try
     End Sub
 
     <Fact>

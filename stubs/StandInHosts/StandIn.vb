@@ -161,7 +161,7 @@ Public Module StandIn
         Dim strFixml As String = "<FIXML xmlns=""http://www.finacle.com/fixml""><Header><ResponseHeader><HostTransaction><Status>" & strStatus &
                                  "</Status></HostTransaction></ResponseHeader></Header><Body>" & body.ToString() & "</Body></FIXML>"
         Return "<soapenv:Envelope xmlns:soapenv=""http://schemas.xmlsoap.org/soap/envelope/""><soapenv:Body><executeServiceResponse><executeServiceReturn>" &
-               System.Security.SecurityElement.Escape(strFixml) & "</executeServiceReturn></executeServiceResponse></soapenv:Body></soapenv:Envelope>"
+               strFixml.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;") & "</executeServiceReturn></executeServiceResponse></soapenv:Body></soapenv:Envelope>"
     End Function
 
 End Module

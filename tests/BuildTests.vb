@@ -39,6 +39,25 @@ Public Module Db
         End If
     End Sub
 
+    ''' <summary>Runs the body in Stub mode (DeploymentMode 0), then back in Production.</summary>
+    Public Sub InStubMode(ByVal body As Action)
+        CommonLib.clsStaticParameter.DeploymentMode = 0
+        Try
+            body()
+        Finally
+            CommonLib.clsStaticParameter.DeploymentMode = 2
+        End Try
+    End Sub
+
+    Public Sub WithStandInStopped(ByVal body As Action)
+        StandInHosts.StandIn.Stop()
+        Try
+            body()
+        Finally
+            StandInHosts.StandIn.Start()
+        End Try
+    End Sub
+
     Public Function Example(ByVal strName As String) As String
         Return IO.File.ReadAllText("../../../../examples/" & strName)
     End Function

@@ -64,29 +64,23 @@ Public Class SoapJobTests
 
     <Fact>
     Public Sub StubModeConsolidatesTheResponseFiles()
-        CommonLib.clsStaticParameter.DeploymentMode = 0
-        Try
-            Dim iRequest_Id As Integer = NewRequest(75, "ClientInfo_Response1.xml")
-            Run(75, iRequest_Id, "<Request><Data><AccountNo>X</AccountNo></Data></Request>")
-            Assert.Equal("C1001", Stored(iRequest_Id, "/ClientRegistrationData/AccountInfo//*[local-name()='CustId']"))
-            Assert.Equal("Meena Rao", Stored(iRequest_Id, "/ClientRegistrationData/ClientInfo//*[local-name()='Name']"))
-            Assert.Equal("Success", RequestStatus(iRequest_Id))
-        Finally
-            CommonLib.clsStaticParameter.DeploymentMode = 2
-        End Try
+        InStubMode(Sub()
+                       Dim iRequest_Id As Integer = NewRequest(75, "ClientInfo_Response1.xml")
+                       Run(75, iRequest_Id, "<Request><Data><AccountNo>X</AccountNo></Data></Request>")
+                       Assert.Equal("C1001", Stored(iRequest_Id, "/ClientRegistrationData/AccountInfo//*[local-name()='CustId']"))
+                       Assert.Equal("Meena Rao", Stored(iRequest_Id, "/ClientRegistrationData/ClientInfo//*[local-name()='Name']"))
+                       Assert.Equal("Success", RequestStatus(iRequest_Id))
+                   End Sub)
     End Sub
 
     <Fact>
     Public Sub WebServiceNotListeningAnswersCommunicationFailed()
-        StandInHosts.StandIn.Stop()
-        Try
-            Dim iRequest_Id As Integer = NewRequest(75)
-            Dim xmlAnswer As XmlDocument = Run(75, iRequest_Id, Example("75_ClientInfo.xml"))
-            Assert.Equal("Finacle " & CStr(Scalar("SELECT ErrorDesc FROM Error_Codes WHERE RespCode = 'CommunicationFailed'")), xmlAnswer.SelectSingleNode("/*/Data/ErrorDesc").InnerText)
-            Assert.Equal("Failed", RequestStatus(iRequest_Id))
-        Finally
-            StandInHosts.StandIn.Start()
-        End Try
+        WithStandInStopped(Sub()
+                               Dim iRequest_Id As Integer = NewRequest(75)
+                               Dim xmlAnswer As XmlDocument = Run(75, iRequest_Id, Example("75_ClientInfo.xml"))
+                               Assert.Equal("Finacle " & CStr(Scalar("SELECT ErrorDesc FROM Error_Codes WHERE RespCode = 'CommunicationFailed'")), xmlAnswer.SelectSingleNode("/*/Data/ErrorDesc").InnerText)
+                               Assert.Equal("Failed", RequestStatus(iRequest_Id))
+                           End Sub)
     End Sub
 
 End Class

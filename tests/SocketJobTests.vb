@@ -37,18 +37,13 @@ Public Class SocketJobTests
         Return xmlAnswer
     End Function
 
-    <Fact>
-    Public Sub MfTransferDebitsTheRequestAccount()
+    <Theory>
+    <InlineData(5001, "", "6_Transfer_MF.xml", 250.5)>
+    <InlineData(5002, "000107654321", "6_Transfer_MF-AMC.xml", 100.0)>
+    Public Sub TransferDebitsTheTargetAccount(ByVal iOrderno As Integer, ByVal strAmcAccount As String, ByVal strExample As String, ByVal dblAmount As Double)
         Dim decBefore As Decimal = FreeBalance("000107654321")
-        Assert.Equal("S", Transfer(5001, "000101234567", "", Example("6_Transfer_MF.xml")).SelectSingleNode("/*/Data/Status").InnerText)
-        Assert.Equal(decBefore - 250.5D, FreeBalance("000107654321"))
-    End Sub
-
-    <Fact>
-    Public Sub MfAmcTransferDebitsTheOrdersSchemeAccount()
-        Dim decBefore As Decimal = FreeBalance("000107654321")
-        Assert.Equal("S", Transfer(5002, "000101234567", "000107654321", Example("6_Transfer_MF-AMC.xml")).SelectSingleNode("/*/Data/Status").InnerText)
-        Assert.Equal(decBefore - 100D, FreeBalance("000107654321"))
+        Assert.Equal("S", Transfer(iOrderno, "000101234567", strAmcAccount, Example(strExample)).SelectSingleNode("/*/Data/Status").InnerText)
+        Assert.Equal(decBefore - CDec(dblAmount), FreeBalance("000107654321"))
     End Sub
 
     <Fact>
@@ -66,14 +61,11 @@ Public Class SocketJobTests
 
     <Fact>
     Public Sub StubModeAnswersFromTheRequestsResponseFile()
-        CommonLib.clsStaticParameter.DeploymentMode = 0
-        Try
-            Dim iRequest_Id As Integer = NewRequest(3, "AccountBalance_Response.xml")
-            Assert.Equal("5250.00", Run(3, iRequest_Id, Example("3_AccountBalance.xml")).SelectSingleNode("/*/Data/FreeBalance").InnerText)
-            Assert.Contains("+000000500000", StoredXml(iRequest_Id, 3))
-        Finally
-            CommonLib.clsStaticParameter.DeploymentMode = 2
-        End Try
+        InStubMode(Sub()
+                       Dim iRequest_Id As Integer = NewRequest(3, "AccountBalance_Response.xml")
+                       Assert.Equal("5250.00", Run(3, iRequest_Id, Example("3_AccountBalance.xml")).SelectSingleNode("/*/Data/FreeBalance").InnerText)
+                       Assert.Contains("+000000500000", StoredXml(iRequest_Id, 3))
+                   End Sub)
     End Sub
 
     <Fact>
@@ -85,14 +77,11 @@ Public Class SocketJobTests
 
     <Fact>
     Public Sub HostNotListeningAnswersCommunicationFailed()
-        StandInHosts.StandIn.Stop()
-        Try
-            Dim xmlAnswer As XmlDocument = Run(3, NewRequest(3), Example("3_AccountBalance.xml"))
-            Assert.Equal("F", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
-            Assert.Equal("Finacle " & CStr(Scalar("SELECT ErrorDesc FROM Error_Codes WHERE RespCode = 'CommunicationFailed'")), xmlAnswer.SelectSingleNode("/*/Data/ErrorDesc").InnerText)
-        Finally
-            StandInHosts.StandIn.Start()
-        End Try
+        WithStandInStopped(Sub()
+                               Dim xmlAnswer As XmlDocument = Run(3, NewRequest(3), Example("3_AccountBalance.xml"))
+                               Assert.Equal("F", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
+                               Assert.Equal("Finacle " & CStr(Scalar("SELECT ErrorDesc FROM Error_Codes WHERE RespCode = 'CommunicationFailed'")), xmlAnswer.SelectSingleNode("/*/Data/ErrorDesc").InnerText)
+                           End Sub)
     End Sub
 
 End Class

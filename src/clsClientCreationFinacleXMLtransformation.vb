@@ -585,7 +585,7 @@ Public Class clsClientCreationFinacleXMLtransformation
                 ' 000000000457. PadLeft does not shorten ids longer than 12 digits.
                 sbFinacleSegment.Append("<AuthNum DT=""alphabetnumericspaces"" IND=""11"" LSP=""0"" MNL=""12"" MXL=""12"" PL=""12"" PRE=""mandatory"">" & iRequest_Id.ToString.PadLeft(12, "0"c) & "</AuthNum>")
                 CommonLib.clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sbFinacleSegment.ToString(), "6", "Step 6")
-                sbFinacleSegment.Append("<LocalTxnDtTime DT=""numeric"" IND=""12"" LSP=""0"" MNL=""14"" MXL=""14"" PL=""14"" PRE=""mandatory"">" & DateTime.Now.ToString("yyyyMMddhhmmss") & "</LocalTxnDtTime>")  'always transactions time for any operation DE-18
+                sbFinacleSegment.Append("<LocalTxnDtTime DT=""numeric"" IND=""12"" LSP=""0"" MNL=""14"" MXL=""14"" PL=""14"" PRE=""mandatory"">" & DateTime.Now.ToString("yyyyMMddHHmmss") & "</LocalTxnDtTime>")  'always transactions time for any operation DE-18
                 CommonLib.clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sbFinacleSegment.ToString(), "7", "Step 7")
                 sbFinacleSegment.Append("<CaptureDt DT=""date"" IND=""17"" LSP=""0"" MNL=""8"" MXL=""8"" PL=""8"" PRE=""mandatory"">" & DateTime.Now.ToString("yyyyMMdd") & "</CaptureDt>") 'PL = PI
                 CommonLib.clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sbFinacleSegment.ToString(), "8", "Step 8")

@@ -233,7 +233,7 @@ Public Class clsFinacleXMLtransformation
             AddXMLNode(xmlDocFinacleRequest, elementRoot, "STAN", strStan)
             ' Both timestamps are taken separately from the clock, so a request built across
             ' midnight can carry different dates in the two fields.
-            AddXMLNode(xmlDocFinacleRequest, elementRoot, "LocalTxnDtTime", Date.Now.ToString("yyyyMMddhhmmss"))
+            AddXMLNode(xmlDocFinacleRequest, elementRoot, "LocalTxnDtTime", Date.Now.ToString("yyyyMMddHHmmss"))
             AddXMLNode(xmlDocFinacleRequest, elementRoot, "CaptureDt", Date.Now.ToString("yyyyMMdd"))
 
 
@@ -382,7 +382,7 @@ Public Class clsFinacleXMLtransformation
                 ' RefNo.
                 strBlockCollection.Append("<AuthNum DT=""alphabetnumericspaces"" IND=""11"" LSP=""0"" MNL=""12"" MXL=""12"" PL=""12"" PRE=""mandatory"">" & iRequest_Id.ToString.PadLeft(12, "0"c) & "</AuthNum>")
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & strBlockCollection.ToString(), "6", "Step 6", "", "", "")
-                strBlockCollection.Append("<LocalTxnDtTime DT=""numeric"" IND=""12"" LSP=""0"" MNL=""14"" MXL=""14"" PL=""14"" PRE=""mandatory"">" & Date.Now.ToString("yyyyMMddhhmmss") & "</LocalTxnDtTime>")
+                strBlockCollection.Append("<LocalTxnDtTime DT=""numeric"" IND=""12"" LSP=""0"" MNL=""14"" MXL=""14"" PL=""14"" PRE=""mandatory"">" & Date.Now.ToString("yyyyMMddHHmmss") & "</LocalTxnDtTime>")
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & strBlockCollection.ToString(), "7", "Step 7", "", "", "")
                 strBlockCollection.Append("<CaptureDt DT=""date"" IND=""17"" LSP=""0"" MNL=""8"" MXL=""8"" PL=""8"" PRE=""mandatory"">" & Date.Now.ToString("yyyyMMdd") & "</CaptureDt>")
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & strBlockCollection.ToString(), "8", "Step 8", "", "", "")
@@ -469,7 +469,7 @@ Public Class clsFinacleXMLtransformation
             ' request's padded request id.
             strCheckPanRespXML.Append("<STAN MXL=""12"" MNL=""12"" DT=""numeric"" PL="""" LSP=""0"" IND=""11"" PRE=""mandatory"">" & EscapeXmlValue(xmlFinacleDefaultParam.GetElementsByTagName("STAN")(0).InnerText) & "</STAN>")
             clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestGetPanTransferXml: ", "StackTrace : " & strCheckPanRespXML.ToString(), "5", "Step 5", "", "", "")
-            strCheckPanRespXML.Append("<LocalTxnDtTime MXL=""14"" MNL=""14"" DT=""numeric"" PL="""" LSP=""0"" IND=""12"" PRE=""mandatory"">" & Date.Now.ToString("yyyyMMddhhmmss") & "</LocalTxnDtTime>")
+            strCheckPanRespXML.Append("<LocalTxnDtTime MXL=""14"" MNL=""14"" DT=""numeric"" PL="""" LSP=""0"" IND=""12"" PRE=""mandatory"">" & Date.Now.ToString("yyyyMMddHHmmss") & "</LocalTxnDtTime>")
             clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestGetPanTransferXml: ", "StackTrace : " & strCheckPanRespXML.ToString(), "6", "Step 6", "", "", "")
             strCheckPanRespXML.Append("<CaptureDt MXL=""8"" MNL=""8"" DT=""numeric"" PL="""" LSP=""0"" IND=""17"" PRE=""mandatory"">" & Date.Now.ToString("yyyyMMdd") & "</CaptureDt>")
             clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestGetPanTransferXml: ", "StackTrace : " & strCheckPanRespXML.ToString(), "7", "Step 7", "", "", "")

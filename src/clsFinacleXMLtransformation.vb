@@ -533,8 +533,9 @@ Public Class clsFinacleXMLtransformation
             strNomineeSchceme.Append("<MessageType MXL='4' MNL='4' PL='' DT='numeric' LSP='0' PRE='mandatory' DEFAULT='1200'>" & EscapeXmlValue(xmlFinacleDefaultParam.GetElementsByTagName("MessageType").Item(0).InnerXml) & "</MessageType>")
             strNomineeSchceme.Append("<ProcCode MXL='6' MNL='6' PL='' DT='numeric' LSP='0' IND='3' PRE='mandatory' DEFAULT='970000'>" & EscapeXmlValue(xmlFinacleDefaultParam.GetElementsByTagName("ProcCode").Item(0).InnerXml) & "</ProcCode>")
             strNomineeSchceme.Append("<TxnAmt MXL='16' MNL='16' DT='numeric' PL='' LSP='0' IND='4' PRE='mandatory'>" & EscapeXmlValue(xmlFinacleDefaultParam.GetElementsByTagName("TxnAmt").Item(0).InnerXml) & "</TxnAmt>")
-            strNomineeSchceme.Append(" <STAN MXL='12' MNL='12' DT='numeric' PL='' LSP='0' IND='11' PRE='mandatory'>" & EscapeXmlValue(xmlFinacleDefaultParam.GetElementsByTagName("STANLen").Item(0).InnerXml) & "</STAN>")
-            strNomineeSchceme.Append("<LocalTxnDtTime MXL='14' MNL='14' DT='numeric' PL='' LSP='0' IND='12' PRE='mandatory'>" & Date.Now.ToString("yyyyMMddHHmm") & "</LocalTxnDtTime>")
+            ' As in the balance request, the STAN is the request id left-padded with zeros to STANLen.
+            strNomineeSchceme.Append(" <STAN MXL='12' MNL='12' DT='numeric' PL='' LSP='0' IND='11' PRE='mandatory'>" & iRequest_Id.ToString.PadLeft(CInt(xmlFinacleDefaultParam.GetElementsByTagName("STANLen").Item(0).InnerXml), "0"c) & "</STAN>")
+            strNomineeSchceme.Append("<LocalTxnDtTime MXL='14' MNL='14' DT='numeric' PL='' LSP='0' IND='12' PRE='mandatory'>" & Date.Now.ToString("yyyyMMddHHmmss") & "</LocalTxnDtTime>")
             strNomineeSchceme.Append(" <CaptureDt MXL='8' MNL='8' DT='numeric' PL='' LSP='0' IND='17' PRE='mandatory'>" & Date.Now.ToString("yyyyMMdd") & "</CaptureDt>")
             strNomineeSchceme.Append(" <FuncCode MXL='3' MNL='3' DT='numeric' PL='' LSP='0' IND='24' PRE='mandatory'>" & EscapeXmlValue(xmlFinacleDefaultParam.GetElementsByTagName("FuncCode").Item(0).InnerXml) & "</FuncCode>")
             strNomineeSchceme.Append(" <AcqInstIdenCode MXL='11' MNL='1' DT='numeric' PL='' LSP='2' IND='32' PRE='mandatory'>" & EscapeXmlValue(xmlFinacleDefaultParam.GetElementsByTagName("AcqInstIdenCode").Item(0).InnerXml) & "</AcqInstIdenCode>")
@@ -599,11 +600,11 @@ Public Class clsFinacleXMLtransformation
             clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestFetchMobileNoXml: ", "StackTrace : " & strFetchMobileNo.ToString(), "2", "Step 2", "", "", "")
             strFetchMobileNo.Append("<TxnAmt MXL='16' MNL='16' DT='numeric' PL='' LSP='0' IND='4' PRE='mandatory'>" & EscapeXmlValue(xmlFinacleDefaultParam.GetElementsByTagName("TxnAmt").Item(0).InnerXml) & "</TxnAmt>")
             clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestFetchMobileNoXml: ", "StackTrace : " & strFetchMobileNo.ToString(), "3", "Step 3", "", "", "")
-            strFetchMobileNo.Append(" <STAN MXL='12' MNL='12' DT='numeric' PL='' LSP='0' IND='11' PRE='mandatory'>" & EscapeXmlValue(xmlFinacleDefaultParam.GetElementsByTagName("STANLen").Item(0).InnerXml) & "</STAN>")
+            strFetchMobileNo.Append(" <STAN MXL='12' MNL='12' DT='numeric' PL='' LSP='0' IND='11' PRE='mandatory'>" & iRequest_Id.ToString.PadLeft(CInt(xmlFinacleDefaultParam.GetElementsByTagName("STANLen").Item(0).InnerXml), "0"c) & "</STAN>")
             clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestFetchMobileNoXml: ", "StackTrace : " & strFetchMobileNo.ToString(), "4", "Step 4", "", "", "")
-            ' "00" plus the 12-digit yyyyMMddHHmm value gives the 14 characters that the element's
-            ' MNL and MXL attributes declare.
-            strFetchMobileNo.Append("<LocalTxnDtTime MXL='14' MNL='14' DT='numeric' PL='' LSP='0' IND='12' PRE='mandatory'>" & "00" & Date.Now.ToString("yyyyMMddHHmm") & "</LocalTxnDtTime>")
+            ' yyyyMMddHHmmss gives the 14 characters that the element's MNL and MXL attributes
+            ' declare.
+            strFetchMobileNo.Append("<LocalTxnDtTime MXL='14' MNL='14' DT='numeric' PL='' LSP='0' IND='12' PRE='mandatory'>" & Date.Now.ToString("yyyyMMddHHmmss") & "</LocalTxnDtTime>")
             clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestFetchMobileNoXml: ", "StackTrace : " & strFetchMobileNo.ToString(), "5", "Step 5", "", "", "")
             strFetchMobileNo.Append(" <CaptureDt MXL='8' MNL='8' DT='numeric' PL='' LSP='0' IND='17' PRE='mandatory'>" & Date.Now.ToString("yyyyMMdd") & "</CaptureDt>")
             clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestFetchMobileNoXml: ", "StackTrace : " & strFetchMobileNo.ToString(), "6", "Step 6", "", "", "")

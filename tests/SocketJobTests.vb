@@ -7,17 +7,30 @@ Public Class SocketJobTests
         UseStandIn()
     End Sub
 
+    ''' <summary>The field of the stored request (type 2); its LocalTxnDtTime is now, to the second, on a 24-hour clock.</summary>
+    Private Function SentField(ByVal iRequest_Id As Integer, ByVal strName As String) As String
+        Dim xmlSent As New XmlDocument
+        xmlSent.LoadXml(StoredXml(iRequest_Id, 2))
+        Dim dtSent As Date = Date.ParseExact(xmlSent.GetElementsByTagName("LocalTxnDtTime")(0).InnerText, "yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture)
+        Assert.InRange((Date.Now - dtSent).TotalMinutes, -1, 5)
+        Return xmlSent.GetElementsByTagName(strName)(0).InnerText
+    End Function
+
     <Fact>
     Public Sub BalanceAddsTheTwoBalances()
-        Dim xmlAnswer As XmlDocument = Run(3, NewRequest(3), Example("3_AccountBalance.xml"))
+        Dim iRequest_Id As Integer = NewRequest(3)
+        Dim xmlAnswer As XmlDocument = Run(3, iRequest_Id, Example("3_AccountBalance.xml"))
         Assert.Equal("S", xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText)
         Assert.Equal("13000.00", xmlAnswer.SelectSingleNode("/*/Data/FreeBalance").InnerText)
+        Assert.Equal(iRequest_Id.ToString().PadLeft(12, "0"c), SentField(iRequest_Id, "STAN"))
     End Sub
 
     <Fact>
     Public Sub PanLookupAnswersThePanAlone()
-        Dim xmlAnswer As XmlDocument = Run(76, NewRequest(76), Example("76_CheckPanNoByBankAcc.xml"))
+        Dim iRequest_Id As Integer = NewRequest(76)
+        Dim xmlAnswer As XmlDocument = Run(76, iRequest_Id, Example("76_CheckPanNoByBankAcc.xml"))
         Assert.Equal("ABCDE1234F", xmlAnswer.SelectSingleNode("/*/Data/PanNo").InnerText)
+        SentField(iRequest_Id, "STAN")
     End Sub
 
     Private Function FreeBalance(ByVal strAccountNo As String) As Decimal
@@ -32,6 +45,7 @@ Public Class SocketJobTests
         Dim xmlAnswer As XmlDocument = Run(6, iRequest_Id, strRequest)
         Assert.Equal(xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText, CStr(Scalar("SELECT Payment_Status FROM AMC_Orders WHERE Orderno = @o", New NpgsqlParameter("o", iOrderno))))
         If xmlAnswer.SelectSingleNode("/*/Data/Status").InnerText = "S" Then
+            Assert.Equal(SentField(iRequest_Id, "AuthNum"), xmlAnswer.SelectSingleNode("/*/Data/RefNo").InnerText)
             Assert.Equal(iRequest_Id.ToString().PadLeft(12, "0"c), xmlAnswer.SelectSingleNode("/*/Data/RefNo").InnerText)
         End If
         Return xmlAnswer
@@ -53,10 +67,13 @@ Public Class SocketJobTests
         Assert.Equal("Insufficient funds", xmlAnswer.SelectSingleNode("/*/Data/ErrorDesc").InnerText)
     End Sub
 
-    <Fact>
-    Public Sub NomineeAndMobileNumberAnswerTheHostsReply()
-        Assert.Equal("Asha Rao", Run(78, NewRequest(78), Example("78_NomineeInfo.xml")).SelectSingleNode("/XML/NomineeName").InnerText)
-        Assert.Equal("9800000001", Run(81, NewRequest(81), Example("81_FetchMobileNoforOTP.xml")).SelectSingleNode("/XML/MobileNo").InnerText)
+    <Theory>
+    <InlineData(78, "78_NomineeInfo.xml", "NomineeName", "Asha Rao")>
+    <InlineData(81, "81_FetchMobileNoforOTP.xml", "MobileNo", "9800000001")>
+    Public Sub NomineeAndMobileNumberAnswerTheHostsReply(ByVal iInterface As Integer, ByVal strExample As String, ByVal strField As String, ByVal strExpected As String)
+        Dim iRequest_Id As Integer = NewRequest(iInterface)
+        Assert.Equal(strExpected, Run(iInterface, iRequest_Id, Example(strExample)).SelectSingleNode("/XML/" & strField).InnerText)
+        Assert.Equal(iRequest_Id.ToString().PadLeft(12, "0"c), SentField(iRequest_Id, "STAN"))
     End Sub
 
     <Fact>

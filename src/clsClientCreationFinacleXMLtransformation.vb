@@ -187,13 +187,14 @@ Public Class clsClientCreationFinacleXMLtransformation
                                 ' Mode 2 reads the status stored under that same odd XML type.
                                 Dim sSqlLoop As String = "Usp_GetPackageClientinfo @Request_ID=" & iRequest_Id.ToString & ",@mode=2,@Request_XML_Type=" & Lsequence.ToString
                                 Dim table = objDal.GetTableBySqlQuery(sSqlLoop, "tbl2ndpackage")
-                                ' Reset before the lookup so that a missing row counts as Failed.
-                                ' Each holder overwrites customerid, so after the loop it holds
-                                ' only the last holder's status.
-                                customerid = "Failed"
-                                If table.Rows.Count > 0 Then
-                                    customerid = table.Rows(0)("Status").ToString()
-                                Else
+                                ' Read only while every earlier holder succeeded, so the first
+                                ' failure stays in customerid; a missing row counts as Failed.
+                                If customerid = "SUCCESS" Then
+                                    customerid = "Failed"
+                                    If table.Rows.Count > 0 Then
+                                        customerid = table.Rows(0)("Status").ToString()
+                                    Else
+                                    End If
                                 End If
 
                                 ' The second increment moves to the next even slot for the

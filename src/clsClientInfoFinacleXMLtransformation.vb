@@ -191,14 +191,16 @@ Public Class clsClientInfoFinacleXMLtransformation
                                 Dim strsql2ndpackage As String = "Usp_GetPackageClientinfo @Request_ID=" & iRequest_Id.ToString & ",@mode=" & "2,@Request_XML_Type=" & stage.ToString
                                 Dim datatget2ndpackage As DataTable = objDal.GetTableBySqlQuery(strsql2ndpackage, "tbl2ndpackage", CShort(0))
 
-                                ' Reset before reading, so a missing status row counts as Failed.
-                                ' After the loop strCustid holds only the last customer's status,
-                                ' and that status alone decides the final outcome.
-                                strCustid = "Failed"
-                                If datatget2ndpackage.Rows.Count > 0 Then
-                                    '//If Success Get Response CusID
-                                    strCustid = CStr(datatget2ndpackage.Rows(0)("Status").ToString)
-                                Else
+                                ' Read only while every earlier customer succeeded, so the first
+                                ' failure decides the final outcome; a missing status row counts
+                                ' as Failed.
+                                If strCustid = "SUCCESS" Then
+                                    strCustid = "Failed"
+                                    If datatget2ndpackage.Rows.Count > 0 Then
+                                        '//If Success Get Response CusID
+                                        strCustid = CStr(datatget2ndpackage.Rows(0)("Status").ToString)
+                                    Else
+                                    End If
                                 End If
 
                                 ' Moves past the response slot so the next customer's request
@@ -280,8 +282,8 @@ Public Class clsClientInfoFinacleXMLtransformation
             ' XML type 1 holds the final merged document for the request, saved as a string.
             objclsDBUpdate.SaveRequestResponseXML(iRequest_Id, 1, strxmlconsolidate.ToString)
 
-            ' Only the exact upper-case SUCCESS, whether from the marker row or the last customer
-            ' status, maps to Success; every other value, including an empty one, is written as
+            ' Only the exact upper-case SUCCESS, whether from the marker row or the customer
+            ' statuses, maps to Success; every other value, including an empty one, is written as
             ' Failed.
             If strCustid = "SUCCESS" Then
                 strCustid = "Success"

@@ -54,6 +54,16 @@ Public Class SoapJobTests
         Assert.Equal(3, CInt(Scalar("SELECT Request_Status FROM Request_Profile WHERE Request_ID = @r", New NpgsqlParameter("r", iRequest_Id))))
     End Sub
 
+    <Theory>
+    <InlineData(75, "75_ClientInfo.xml")>
+    <InlineData(77, "77_ClientCreation.xml")>
+    Public Sub FailedFirstHolderEndsFailedThoughTheLastSucceeds(ByVal iInterface As Integer, ByVal strExample As String)
+        Dim iRequest_Id As Integer = NewRequest(iInterface)
+        Run(iInterface, iRequest_Id, Example(strExample).Replace("000101234567", "000109876543"))
+        Assert.Contains("SUCCESS", StoredXml(iRequest_Id, 7))
+        Assert.Equal("Failed", RequestStatus(iRequest_Id))
+    End Sub
+
     <Fact>
     Public Sub UnknownAccountEndsFailed()
         Dim iRequest_Id As Integer = NewRequest(75)

@@ -4,7 +4,7 @@
 ' from the database, and sends one customer inquiry per holder. Each outbound request is stored
 ' under the request id and a numbered XML type, and a final query gathers the stored replies into
 ' one ClientCreation document. The default-parameter document and the data-access object live in
-' fields, so GetDefaultParametersXML must run before any code that reads them. GenerateErrorXml
+' fields, so GetDefaultParametersXML must run before any code that reads the parameters. GenerateErrorXml
 ' and the AddXMLNode helpers build the Status F documents returned on failure.
 Imports CommonLib
 Imports FinacleConnector
@@ -23,11 +23,10 @@ Public Class clsClientCreationFinacleXMLtransformation
     ''' </summary>
     Dim sql As String
     ''' <summary>
-    ''' Not created at declaration. GetDefaultParametersXML or GetErrorDescByRespCode assigns it,
-    ''' and RequesXmlTransformation reads it only after GetDefaultParametersXML has run in the
-    ''' client-creation case.
+    ''' Created at declaration, so the queries after the Select also run for an unknown interface;
+    ''' GetDefaultParametersXML and GetErrorDescByRespCode replace it with a fresh instance.
     ''' </summary>
-    Dim objDal As CommonLib.NewDal
+    Dim objDal As New CommonLib.NewDal
     ''' <summary>
     ''' Copy of the request id, set at the start of RequesXmlTransformation.
     ''' </summary>
@@ -121,8 +120,8 @@ Public Class clsClientCreationFinacleXMLtransformation
 
             Select Case iInterface_Mode
                 Case Interface_Name.ClientCreation
-                    ' Loads the default parameters and, as a side effect, creates objDal, which
-                    ' every database call below depends on.
+                    ' Loads the default parameters and, as a side effect, replaces objDal with a
+                    ' fresh instance.
                     xmlFinacleDefaultParam = GetDefaultParametersXML(iInterface_Mode)
 
                     ' The builder fills xmlFinacleRequest in place through LoadXml, so its return
@@ -905,8 +904,7 @@ Public Class clsClientCreationFinacleXMLtransformation
         Dim strXMLDefaultParam As String = ""
         ' Asks for this interface's parameter XML with integration type 6.
         sql = "UspGetInterfaceParametersXML @InterfaceID = " & iInterface_Mode & ", @Integration_Type = 6"
-        ' Replacing objDal here is how RequesXmlTransformation gets the data-access object it uses
-        ' afterwards.
+        ' Replaces objDal with the instance RequesXmlTransformation uses afterwards.
         objDal = New CommonLib.NewDal
         strXMLDefaultParam = objDal.ExecScalerQuiery(sql)
         Dim xmlDocResult As New XmlDocument

@@ -20,11 +20,11 @@ Public Class clsClientInfoFinacleXMLtransformation
     ''' </summary>
     Private sql As String
     ''' <summary>
-    ''' Shared data-access object, assigned only inside GetErrorDescByRespCode and
-    ''' GetDefaultParametersXML; the stored-procedure calls in both entry points run on whichever
-    ''' instance those methods assigned last.
+    ''' Shared data-access object, created at declaration and replaced inside GetErrorDescByRespCode
+    ''' and GetDefaultParametersXML; the stored-procedure calls in both entry points run on
+    ''' whichever instance is current, also for an unsupported interface id.
     ''' </summary>
-    Private objDal As CommonLib.NewDal
+    Private objDal As New CommonLib.NewDal
     ''' <summary>
     ''' Holds the id of the request currently being processed; both entry points set it from their
     ''' iRequest_Id argument.
@@ -101,8 +101,8 @@ Public Class clsClientInfoFinacleXMLtransformation
 
             Select Case iInterface_Mode
 
-                ' Order matters in this branch: GetDefaultParametersXML also assigns objDal, which
-                ' the Usp_GetPackageClientinfo queries below depend on.
+                ' GetDefaultParametersXML also replaces objDal, which the Usp_GetPackageClientinfo
+                ' queries below run on.
                 Case Interface_Name.ClientInfo
 
 

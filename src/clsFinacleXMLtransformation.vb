@@ -41,11 +41,10 @@ Public Class clsFinacleXMLtransformation
     ''' </summary>
     Dim sql As String
     ''' <summary>
-    ''' Reassigned to a fresh NewDal by GetErrorDescByRespCode and GetDefaultParametersXML.
-    ''' RequesXmlTransformation later reuses whichever instance was assigned last, so it is only set
-    ''' if one of those two ran earlier in the call.
+    ''' Created at declaration and reassigned to a fresh NewDal by GetErrorDescByRespCode and
+    ''' GetDefaultParametersXML. RequesXmlTransformation later reuses whichever instance is current.
     ''' </summary>
-    Dim objDal As CommonLib.NewDal
+    Dim objDal As New CommonLib.NewDal
     ''' <summary>
     ''' Copied from the request id at the start of each RequesXmlTransformation call.
     ''' CreateRequestAccountBalanceXml reads it to build the STAN, so it must be set before that
@@ -167,13 +166,11 @@ Public Class clsFinacleXMLtransformation
             ' status 3 and the Request_CompleteTime column.
             objclsDBUpdate.UpdateRequestStatusByReqId(iRequest_Id, 3, "Request_CompleteTime")
 
-            ' The payment-status procedure runs in its own Try, so any failure in it, including
-            ' objDal not having been assigned yet, is only logged. The mapped response is still
-            ' returned.
+            ' The payment-status procedure runs in its own Try, so any failure in it is only
+            ' logged. The mapped response is still returned.
             Try
                 Dim strDalQuery = "usp_updatertapaymentstatus @Request_ID=" & CStr(iRequest_Id) & ""
-                ' This uses the objDal field as last assigned by GetDefaultParametersXML or
-                ' GetErrorDescByRespCode, not a new instance.
+                ' This uses the objDal field as last assigned, not a new instance.
                 objDal.GetTableBySqlQuery(strDalQuery, "tblupdatepaystatus", 0)
 
             Catch ex As Exception

@@ -874,7 +874,8 @@ Public Class clsClientCreationFinacleXMLtransformation
         ' Create a new elements.
         Dim childNode As XmlElement = xmlDoc.CreateElement(strNode)
         Dim txtElement As XmlText = xmlDoc.CreateTextNode(strNodeText)
-        parentNode.InsertAfter(childNode, parentNode)
+        parentNode.ParentNode.InsertAfter(childNode, parentNode)
+        childNode.AppendChild(txtElement)
         Return childNode
     End Function
 

@@ -1188,7 +1188,8 @@ Public Class clsClientInfoFinacleXMLtransformation
         objXmlNode = xmlDoc.CreateElement(strNode)
         newtextNode = xmlDoc.CreateTextNode(strNodeText)
 
-        parentNode.InsertAfter(objXmlNode, parentNode)
+        parentNode.ParentNode.InsertAfter(objXmlNode, parentNode)
+        objXmlNode.AppendChild(newtextNode)
 
 
         Return objXmlNode

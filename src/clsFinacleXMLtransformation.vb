@@ -1013,7 +1013,8 @@ Public Class clsFinacleXMLtransformation
         Dim newElement As XmlElement = xmlDoc.CreateElement(strNode)
         Dim newElementText As XmlText = xmlDoc.CreateTextNode(strNodeText)
 
-        parentNode.InsertAfter(newElement, parentNode)
+        parentNode.ParentNode.InsertAfter(newElement, parentNode)
+        newElement.AppendChild(newElementText)
         Return newElement
     End Function
     ''' <summary>

@@ -31,7 +31,7 @@ Public Class clsFinacleConnector
     ''' </summary>
     Public Enum Stage_Name
         ToGetCustID = 1
-        CustomerRequestResposne = 2
+        CustomerRequestResponse = 2
         CountryCodeForNRI = 3
     End Enum
     ''' <summary>
@@ -42,10 +42,10 @@ Public Class clsFinacleConnector
     Public Function GetFinacleResponse(ByVal xmlDocFinacleRequest As Xml.XmlDocument, ByVal xmlComeFromIntegra As Xml.XmlDocument, ByVal xmlFinacleDefaultParam As Xml.XmlDocument, ByVal iInterface_Mode As Integer, ByVal iRequest_Id As Integer) As Xml.XmlDocument
         Try
             Dim xmlDocFinacleResponse As New Xml.XmlDocument()
-            Dim setDBUpdate As New CommonLib.clsDBUpdate()
+            Dim objDBUpdate As New CommonLib.clsDBUpdate()
             ' The file name is looked up in every deployment mode, but only the Stub branch of
             ' FinacleResponse reads it.
-            xmlDocFinacleResponse = FinacleResponse(xmlDocFinacleRequest, xmlComeFromIntegra, xmlFinacleDefaultParam, iRequest_Id, setDBUpdate.getBankingResponseFileNameByRequestID(iRequest_Id))
+            xmlDocFinacleResponse = FinacleResponse(xmlDocFinacleRequest, xmlComeFromIntegra, xmlFinacleDefaultParam, iRequest_Id, objDBUpdate.getBankingResponseFileNameByRequestID(iRequest_Id))
             Return xmlDocFinacleResponse
         Catch ex As Exception
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("Error - GetFinacleResponse : ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source, "", "", "")
@@ -62,10 +62,10 @@ Public Class clsFinacleConnector
         Try
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("start - GetFinacleResponseClientInfo : " & xmlDocFinacleRequest.InnerXml, "", 0, " Source :  ", "", "", "")
             Dim xmlDocFinacleResponse As New Xml.XmlDocument()
-            Dim setDBUpdate As New CommonLib.clsDBUpdate()
+            Dim objDBUpdate As New CommonLib.clsDBUpdate()
             ' The stub file name from the database is used only for stage 1 in Stub mode. The
             ' later stages use a fixed file name.
-            xmlDocFinacleResponse = FinacleResponseWithStageName(xmlDocFinacleRequest, xmlComeFromIntegra, xmlFinacleDefaultParam, iRequest_Id, setDBUpdate.getBankingResponseFileNameByRequestID(iRequest_Id), stagename, requestxmltype)
+            xmlDocFinacleResponse = FinacleResponseWithStageName(xmlDocFinacleRequest, xmlComeFromIntegra, xmlFinacleDefaultParam, iRequest_Id, objDBUpdate.getBankingResponseFileNameByRequestID(iRequest_Id), stagename, requestxmltype)
             Return xmlDocFinacleResponse
         Catch ex As Exception
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("Error - GetFinacleResponseClientInfo : ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source, "", "", "")
@@ -81,8 +81,8 @@ Public Class clsFinacleConnector
         Try
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("start - GetFinacleResponseClientCreation : " & xmlDocFinacleRequest.InnerXml, "", 0, " Source :  ", "", "", "")
             Dim xmlDocFinacleResponse As New Xml.XmlDocument()
-            Dim setDBUpdate As New CommonLib.clsDBUpdate()
-            xmlDocFinacleResponse = FinacleResponseWithStageNameClientCreation(xmlDocFinacleRequest, xmlComeFromIntegra, xmlFinacleDefaultParam, iRequest_Id, setDBUpdate.getBankingResponseFileNameByRequestID(iRequest_Id), stagename, requestxmltype)
+            Dim objDBUpdate As New CommonLib.clsDBUpdate()
+            xmlDocFinacleResponse = FinacleResponseWithStageNameClientCreation(xmlDocFinacleRequest, xmlComeFromIntegra, xmlFinacleDefaultParam, iRequest_Id, objDBUpdate.getBankingResponseFileNameByRequestID(iRequest_Id), stagename, requestxmltype)
             Return xmlDocFinacleResponse
         Catch ex As Exception
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("Error - GetFinacleResponseClientCreation : ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source, "", "", "")
@@ -104,23 +104,23 @@ Public Class clsFinacleConnector
             xmlDocFinacleResponse = FinacleSendReceiveWithStageName(xmlDocFinacleRequest, iRequest_Id, xmlFinacleDefaultParam, stagename, requestxmltype) 'Adding the XMLResponse Name to load file in Stage 1
         ElseIf CommonLib.clsStaticParameter.DeploymentMode = DeploymentMode.Testing Then
         ElseIf CommonLib.clsStaticParameter.DeploymentMode = DeploymentMode.Stub Then
-            Dim setDBUpdate As New CommonLib.clsDBUpdate()
+            Dim objDBUpdate As New CommonLib.clsDBUpdate()
             Select Case stagename
-                Case 1
+                Case Stage_Name.ToGetCustID
                     ' The path is a plain string concatenation, so the folder setting must already
                     ' end with a path separator. A missing file makes Load throw, and the
                     ' exception goes up to the public caller's catch block.
                     xmlDocFinacleResponse.Load(CommonLib.clsStaticParameter.PathReqRespFolder_Stub & XmlName)
                     ' Stage 1 always saves under code 3, whatever requestxmltype is.
-                    setDBUpdate.SaveRequestResponseXML(iRequest_Id, 3, xmlDocFinacleResponse.InnerXml)
-                Case 2
+                    objDBUpdate.SaveRequestResponseXML(iRequest_Id, 3, xmlDocFinacleResponse.InnerXml)
+                Case Stage_Name.CustomerRequestResponse
                     ' Stages 2 and 3 load the same fixed file and save it under the caller's
                     ' requestxmltype.
                     xmlDocFinacleResponse.Load(CommonLib.clsStaticParameter.PathReqRespFolder_Stub & "ClientInfo_Response2.xml")
-                    setDBUpdate.SaveRequestResponseXML(iRequest_Id, requestxmltype, xmlDocFinacleResponse.InnerXml)
-                Case 3
+                    objDBUpdate.SaveRequestResponseXML(iRequest_Id, requestxmltype, xmlDocFinacleResponse.InnerXml)
+                Case Stage_Name.CountryCodeForNRI
                     xmlDocFinacleResponse.Load(CommonLib.clsStaticParameter.PathReqRespFolder_Stub & "ClientInfo_Response2.xml")
-                    setDBUpdate.SaveRequestResponseXML(iRequest_Id, requestxmltype, xmlDocFinacleResponse.InnerXml)
+                    objDBUpdate.SaveRequestResponseXML(iRequest_Id, requestxmltype, xmlDocFinacleResponse.InnerXml)
             End Select
         End If
         Return xmlDocFinacleResponse
@@ -137,16 +137,16 @@ Public Class clsFinacleConnector
             xmlDocFinacleResponse = FinacleSendReceiveWithStageNameClientCreation(xmlDocFinacleRequest, iRequest_Id, xmlFinacleDefaultParam, stagename, requestxmltype) 'Adding the XMLResponse Name to load file in Stage 1
         ElseIf CommonLib.clsStaticParameter.DeploymentMode = DeploymentMode.Testing Then
         ElseIf CommonLib.clsStaticParameter.DeploymentMode = DeploymentMode.Stub Then
-            Dim setDBUpdate As New CommonLib.clsDBUpdate()
+            Dim objDBUpdate As New CommonLib.clsDBUpdate()
             Select Case stagename
-                Case 1
+                Case Stage_Name.ToGetCustID
                     xmlDocFinacleResponse.Load(CommonLib.clsStaticParameter.PathReqRespFolder_Stub & XmlName)
-                    setDBUpdate.SaveRequestResponseXML(iRequest_Id, 3, xmlDocFinacleResponse.InnerXml)
-                Case 2
+                    objDBUpdate.SaveRequestResponseXML(iRequest_Id, 3, xmlDocFinacleResponse.InnerXml)
+                Case Stage_Name.CustomerRequestResponse
                     ' Stage 2 uses the client-creation stub file and saves it under the caller's
                     ' requestxmltype, as Production does.
                     xmlDocFinacleResponse.Load(CommonLib.clsStaticParameter.PathReqRespFolder_Stub & "ClientCreation_Response2.xml")
-                    setDBUpdate.SaveRequestResponseXML(iRequest_Id, requestxmltype, xmlDocFinacleResponse.InnerXml)
+                    objDBUpdate.SaveRequestResponseXML(iRequest_Id, requestxmltype, xmlDocFinacleResponse.InnerXml)
             End Select
         End If
         Return xmlDocFinacleResponse
@@ -162,9 +162,9 @@ Public Class clsFinacleConnector
             xmlDocFinacleResponse = FinacleSendReceive(xmlDocFinacleRequest, iRequest_Id, xmlFinacleDefaultParam) 'Adding the XMLResponse Name to load file in Stage 1
         ElseIf CommonLib.clsStaticParameter.DeploymentMode = DeploymentMode.Testing Then
         ElseIf CommonLib.clsStaticParameter.DeploymentMode = DeploymentMode.Stub Then
-            Dim setDBUpdate As New CommonLib.clsDBUpdate()
+            Dim objDBUpdate As New CommonLib.clsDBUpdate()
             xmlDocFinacleResponse.Load(CommonLib.clsStaticParameter.PathReqRespFolder_Stub & XmlName) 'Adding the XMLResponse Name to load file
-            setDBUpdate.SaveRequestResponseXML(iRequest_Id, 3, xmlDocFinacleResponse.InnerXml)
+            objDBUpdate.SaveRequestResponseXML(iRequest_Id, 3, xmlDocFinacleResponse.InnerXml)
         End If
         Return xmlDocFinacleResponse
     End Function
@@ -175,7 +175,7 @@ Public Class clsFinacleConnector
     Private Function FinacleSendReceive(ByVal xmlDocFinacleRequest As Xml.XmlDocument, ByVal iRequest_ID As Integer, ByVal xmlFinacleDefaultParam As Xml.XmlDocument) As Xml.XmlDocument
 
         Dim xmlDocFinacleResponse As New Xml.XmlDocument()
-        Dim setDBUpdate As New CommonLib.clsDBUpdate()
+        Dim objDBUpdate As New CommonLib.clsDBUpdate()
         Try
 
             ' Each setting is the first element with that tag. If the tag is missing, indexing
@@ -184,15 +184,15 @@ Public Class clsFinacleConnector
             Dim iPortNumber As Integer = CInt(xmlFinacleDefaultParam.GetElementsByTagName("TRAN_PORT")(0).InnerText)
             Dim strIPAddress As String = xmlFinacleDefaultParam.GetElementsByTagName("TRAN_IP")(0).InnerText
             Dim strCDCI_Time_Out As String = xmlFinacleDefaultParam.GetElementsByTagName("CDCI_TIME_OUT")(0).InnerText
-            Dim setSockets As New FinacleConnector.Sockets()
+            Dim objSockets As New FinacleConnector.Sockets()
 
             ' Only the request's serialized InnerXml is sent, and the reply comes back as a
             ' string.
-            Dim strResponse As String = setSockets.SocketClient(iPortNumber, strIPAddress, xmlDocFinacleRequest.InnerXml, CInt(strCDCI_Time_Out))
+            Dim strResponse As String = objSockets.SocketClient(iPortNumber, strIPAddress, xmlDocFinacleRequest.InnerXml, CInt(strCDCI_Time_Out))
 
             ' The raw reply is stored under code 6 before it is parsed, so a reply that is not
             ' well-formed XML is still recorded before LoadXml throws.
-            setDBUpdate.SaveRequestResponseXML(iRequest_ID, 6, strResponse)
+            objDBUpdate.SaveRequestResponseXML(iRequest_ID, 6, strResponse)
             xmlDocFinacleResponse.LoadXml(strResponse)
 
             Return xmlDocFinacleResponse
@@ -211,7 +211,7 @@ Public Class clsFinacleConnector
     Private Function FinacleSendReceiveWithStageNameClientCreation(ByVal xmlDocFinacleRequest As Xml.XmlDocument, ByVal iRequest_ID As Integer, ByVal xmlFinacleDefaultParam As Xml.XmlDocument, ByVal stagename As Integer, ByVal requestxmltype As Integer) As Xml.XmlDocument
 
         Dim xmlDocFinacleResponse As New Xml.XmlDocument()
-        Dim setDBUpdate As New CommonLib.clsDBUpdate()
+        Dim objDBUpdate As New CommonLib.clsDBUpdate()
         Try
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("start- FinacleSendReceiveWithStageNameClientCreation : ", "start", 0, "", "", "", "")
             ' The endpoint is the first webserviceURL element. A missing element throws before any
@@ -220,7 +220,7 @@ Public Class clsFinacleConnector
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("start- FinacleSendReceiveWithStageNameClientCreation url: ", "url" & strUrl, 0, "", "", "", "")
             ' An empty action makes ServiceCall build the request with CreateWebRequest instead of
             ' CreateSoapRequest.
-            xmlDocFinacleResponse = ServiceCall(strUrl, xmlDocFinacleRequest.InnerXml.ToString(), "")
+            xmlDocFinacleResponse = ServiceCall(strUrl, xmlDocFinacleRequest.InnerXml, "")
             Dim strResponse As String = xmlDocFinacleResponse.InnerXml
 
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("FinacleSendReceiveWithStageNameClientCreation repsonse: ", "strResponse" & strResponse, 0, "", "", "", "")
@@ -239,10 +239,10 @@ Public Class clsFinacleConnector
             ' Stage 1 saves under code 3 and stage 2 under the caller's requestxmltype. Any other
             ' stage saves nothing but still parses and returns the reply.
             Select Case stagename
-                Case 1
-                    setDBUpdate.SaveRequestResponseXML(iRequest_ID, 3, strResponse)
-                Case 2
-                    setDBUpdate.SaveRequestResponseXML(iRequest_ID, requestxmltype, strResponse)
+                Case Stage_Name.ToGetCustID
+                    objDBUpdate.SaveRequestResponseXML(iRequest_ID, 3, strResponse)
+                Case Stage_Name.CustomerRequestResponse
+                    objDBUpdate.SaveRequestResponseXML(iRequest_ID, requestxmltype, strResponse)
             End Select
             ' The saved string is parsed again here. A payload with more than one root element, or
             ' with only text, makes LoadXml throw after the save has already happened.
@@ -261,12 +261,12 @@ Public Class clsFinacleConnector
     Private Function FinacleSendReceiveWithStageName(ByVal xmlDocFinacleRequest As Xml.XmlDocument, ByVal iRequest_ID As Integer, ByVal xmlFinacleDefaultParam As Xml.XmlDocument, ByVal stagename As Integer, ByVal requestxmltype As Integer) As Xml.XmlDocument
 
         Dim xmlDocFinacleResponse As New Xml.XmlDocument()
-        Dim setDBUpdate As New CommonLib.clsDBUpdate()
+        Dim objDBUpdate As New CommonLib.clsDBUpdate()
         Try
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("start- FinacleSendReceiveWithStageName : ", "start", 0, "", "", "", "")
             Dim strUrl As String = xmlFinacleDefaultParam.GetElementsByTagName("webserviceURL")(0).InnerText
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("start- FinacleSendReceiveWithStageName url: ", "url" & strUrl, 0, "", "", "", "")
-            xmlDocFinacleResponse = ServiceCall(strUrl, xmlDocFinacleRequest.InnerXml.ToString(), "")
+            xmlDocFinacleResponse = ServiceCall(strUrl, xmlDocFinacleRequest.InnerXml, "")
             Dim strResponse As String = xmlDocFinacleResponse.InnerXml
 
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("FinacleSendReceiveWithStageName repsonse: ", "strResponse" & strResponse, 0, "", "", "", "")
@@ -283,12 +283,12 @@ Public Class clsFinacleConnector
 
             ' Stages 1 and 3 both save under code 3, and stage 2 under the caller's requestxmltype.
             Select Case stagename
-                Case 1
-                    setDBUpdate.SaveRequestResponseXML(iRequest_ID, 3, strResponse)
-                Case 2
-                    setDBUpdate.SaveRequestResponseXML(iRequest_ID, requestxmltype, strResponse)
-                Case 3
-                    setDBUpdate.SaveRequestResponseXML(iRequest_ID, 3, strResponse)
+                Case Stage_Name.ToGetCustID
+                    objDBUpdate.SaveRequestResponseXML(iRequest_ID, 3, strResponse)
+                Case Stage_Name.CustomerRequestResponse
+                    objDBUpdate.SaveRequestResponseXML(iRequest_ID, requestxmltype, strResponse)
+                Case Stage_Name.CountryCodeForNRI
+                    objDBUpdate.SaveRequestResponseXML(iRequest_ID, 3, strResponse)
             End Select
             xmlDocFinacleResponse.LoadXml(strResponse)
             Return xmlDocFinacleResponse
@@ -306,21 +306,21 @@ Public Class clsFinacleConnector
     ''' </summary>
     Public Shared Function CreateWebRequest(url As String) As System.Net.HttpWebRequest
 
-        Dim __tempHttpWebRequest As Net.HttpWebRequest = DirectCast(System.Net.HttpWebRequest.Create(url), Net.HttpWebRequest)
+        Dim request As Net.HttpWebRequest = DirectCast(System.Net.HttpWebRequest.Create(url), Net.HttpWebRequest)
 
         ' The single-argument Headers.Add splits its text at the colon, so this sends a header
         ' named SOAP with the value Action.
-        __tempHttpWebRequest.Headers.Add("SOAP:Action")
+        request.Headers.Add("SOAP:Action")
 
         ' The charset value is quoted inside the content type, so the header reads
         ' text/xml;charset="utf-8".
-        __tempHttpWebRequest.ContentType = "text/xml;charset=""utf-8"""
+        request.ContentType = "text/xml;charset=""utf-8"""
 
-        __tempHttpWebRequest.Accept = "text/xml"
+        request.Accept = "text/xml"
 
-        __tempHttpWebRequest.Method = "POST"
+        request.Method = "POST"
 
-        Return __tempHttpWebRequest
+        Return request
 
     End Function
 
@@ -329,17 +329,17 @@ Public Class clsFinacleConnector
     ''' the given action.
     ''' </summary>
     Private Shared Function CreateSoapRequest(url As String, action As String) As System.Net.HttpWebRequest
-        Dim __tempHttpWebRequest As Net.HttpWebRequest = DirectCast(System.Net.HttpWebRequest.Create(url), Net.HttpWebRequest)
+        Dim request As Net.HttpWebRequest = DirectCast(System.Net.HttpWebRequest.Create(url), Net.HttpWebRequest)
 
-        __tempHttpWebRequest.Headers.Add("SOAPAction", action)
+        request.Headers.Add("SOAPAction", action)
 
-        __tempHttpWebRequest.ContentType = "text/xml;charset=""utf-8"""
+        request.ContentType = "text/xml;charset=""utf-8"""
 
-        __tempHttpWebRequest.Accept = "text/xml"
+        request.Accept = "text/xml"
 
-        __tempHttpWebRequest.Method = "POST"
+        request.Method = "POST"
 
-        Return __tempHttpWebRequest
+        Return request
 
     End Function
     ''' <summary>
@@ -375,7 +375,7 @@ Public Class clsFinacleConnector
                 soapEnvelopeXml.Save(stream)
 
             End Using
-            CommonLib.clsWriteErrorLog.WriteLogFilethrd("ServiceCall after load soapEnvelopeXml", "ServiceCall after load soapEnvelopeXml", 0, "ServiceCall after load soapEnvelopeXml" & soapEnvelopeXml.InnerXml.ToString(), "", "", "")
+            CommonLib.clsWriteErrorLog.WriteLogFilethrd("ServiceCall after load soapEnvelopeXml", "ServiceCall after load soapEnvelopeXml", 0, "ServiceCall after load soapEnvelopeXml" & soapEnvelopeXml.InnerXml, "", "", "")
             ' The response is started asynchronously, but WaitOne blocks until it completes, so
             ' the method still works as a synchronous call.
             Dim asyncResult = request.BeginGetResponse(Nothing, Nothing)
@@ -397,7 +397,7 @@ Public Class clsFinacleConnector
             ' "<r><A>1</A></r>", so the embedded payload can be read as elements. Other entities
             ' such as &amp; are left as they are.
             xd.LoadXml(soapResult.Replace("&lt;", "<").Replace("&gt;", ">"))
-            CommonLib.clsWriteErrorLog.WriteLogFilethrd("Response  ServiceCall", "Response  ServiceCall", 0, "Response  ServiceCall" & xd.InnerXml.ToString(), "", "", "")
+            CommonLib.clsWriteErrorLog.WriteLogFilethrd("Response  ServiceCall", "Response  ServiceCall", 0, "Response  ServiceCall" & xd.InnerXml, "", "", "")
 
         Catch ex As Exception
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("Error - ServiceCall : ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source, "", "", "")

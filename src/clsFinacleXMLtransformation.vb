@@ -169,7 +169,7 @@ Public Class clsFinacleXMLtransformation
             ' The payment-status procedure runs in its own Try, so any failure in it is only
             ' logged. The mapped response is still returned.
             Try
-                Dim strDalQuery = "usp_updatertapaymentstatus @Request_ID=" & CStr(iRequest_Id) & ""
+                Dim strDalQuery = "usp_updatertapaymentstatus @Request_ID=" & iRequest_Id
                 ' This uses the objDal field as last assigned, not a new instance.
                 objDal.GetTableBySqlQuery(strDalQuery, "tblupdatepaystatus", 0)
 
@@ -177,7 +177,7 @@ Public Class clsFinacleXMLtransformation
                 CommonLib.clsWriteErrorLog.WriteLogFilethrd("Error - RequesXmlTransformation:corebanking ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source, "", "", "")
             End Try
 
-            Return (xmlDocFinacleRes)
+            Return xmlDocFinacleRes
         Catch ex As Exception
             ' The request's status was already moved to 2 at the start and is not moved further on
             ' this path. The exception is logged and rethrown to the caller.
@@ -240,12 +240,12 @@ Public Class clsFinacleXMLtransformation
             AddXMLNode(xmlDocFinacleRequest, elementRoot, "AcctId", strAccId)
             AddXMLNode(xmlDocFinacleRequest, elementRoot, "DeliveryChannelCtrlID", xmlFinacleDefaultParam.GetElementsByTagName("DeliveryChannelCtrlID")(0).InnerText)
 
-            Return (xmlDocFinacleRequest)
+            Return xmlDocFinacleRequest
         Catch ex As Exception
             ' The second log entry writes the whole default-parameter document, so a missing tag
             ' that caused a NullReferenceException can be identified from the log.
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestAccountBalanceXml: ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source, "", "", "")
-            CommonLib.clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestAccountBalanceXml: ", "", "", xmlFinacleDefaultParam.OuterXml.ToString(), "", "", "")
+            CommonLib.clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestAccountBalanceXml: ", "", "", xmlFinacleDefaultParam.OuterXml, "", "", "")
             Throw ex
         End Try
 
@@ -263,11 +263,11 @@ Public Class clsFinacleXMLtransformation
             Dim elementRoot As XmlElement = xmlDocFinacleRequest.CreateElement("XML")
             xmlDocFinacleRequest.AppendChild(elementRoot)
             Dim strTransectionType As String = String.Empty
-            Dim statusPayMoney As Long = 0
+            Dim lngOrderNo As Long = 0
             ' Orderno must be numeric, because CLng throws on other text. That exception reaches
             ' the outer Catch and is rethrown without being logged here.
             strTransectionType = xmlComeFromIntegra.GetElementsByTagName("TxnCode")(0).InnerText
-            statusPayMoney = CLng(xmlComeFromIntegra.GetElementsByTagName("Orderno")(0).InnerText)
+            lngOrderNo = CLng(xmlComeFromIntegra.GetElementsByTagName("Orderno")(0).InnerText)
             ' A local NewDal is used for the order lookup, leaving the objDal field untouched.
             Dim objDal As New CommonLib.NewDal
             Dim mfquery As String = String.Empty
@@ -278,7 +278,7 @@ Public Class clsFinacleXMLtransformation
 
             ' The order number is concatenated straight into the procedure call. It is safe to do
             ' so only because CLng has already forced it to a number.
-            mfquery = "uspgetAMCSchemeDetails " & statusPayMoney & ""
+            mfquery = "uspgetAMCSchemeDetails " & lngOrderNo
             response = objDal.GetTableBySqlQuery(mfquery, "OrderDetails", 0)
 
             ' Without order rows (no table or zero rows), the account code is always built from
@@ -449,7 +449,7 @@ Public Class clsFinacleXMLtransformation
 
         ' Every case-sensitive occurrence of "ac" in the template is replaced by the account
         ' number. For example, a template "X|ac|" with account 1234 yields "X|1234|".
-        Dim strPvtDataField125 As String = xmlFinacleDefaultParam.GetElementsByTagName("PvtDataField125")(0).InnerText.ToString.Replace("ac", strBankAccountNo)
+        Dim strPvtDataField125 As String = xmlFinacleDefaultParam.GetElementsByTagName("PvtDataField125")(0).InnerText.Replace("ac", strBankAccountNo)
 
         Dim strCheckPanRespXML As New StringBuilder
 
@@ -632,7 +632,7 @@ Public Class clsFinacleXMLtransformation
 
         Catch ex As Exception
             clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestFetchMobileNoXml: ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source, "", "", "")
-            clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestFetchMobileNoXml: ", "", "", xmlFinacleDefaultParam.OuterXml.ToString(), "", "", "")
+            clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestFetchMobileNoXml: ", "", "", xmlFinacleDefaultParam.OuterXml, "", "", "")
             Throw ex
         End Try
 
@@ -735,8 +735,8 @@ Public Class clsFinacleXMLtransformation
                 Dim strCustId As String
                 Dim strAccountNo As String
                 Dim strAccountCurrency As String
-                Dim txtStampDestroyed As String
-                Dim ftStampDestroyed As String
+                Dim strAvailableBalance As String
+                Dim strFFDBalance As String
                 Dim strAccountUsable As String
 
                 ' The request must contain a CustId node as well as AccountNo, or this step throws
@@ -746,8 +746,8 @@ Public Class clsFinacleXMLtransformation
                 strAccountCurrency = xmlDocFinacleResponse.GetElementsByTagName("Currency").Item(0).InnerText
                 ' Both balances are read as signed text. The reply must contain Currency,
                 ' AvailableBalance and FFDBalance.
-                txtStampDestroyed = xmlDocFinacleResponse.GetElementsByTagName("AvailableBalance").Item(0).InnerText
-                ftStampDestroyed = xmlDocFinacleResponse.GetElementsByTagName("FFDBalance").Item(0).InnerText
+                strAvailableBalance = xmlDocFinacleResponse.GetElementsByTagName("AvailableBalance").Item(0).InnerText
+                strFFDBalance = xmlDocFinacleResponse.GetElementsByTagName("FFDBalance").Item(0).InnerText
 
 
                 ' On a successful reply AccountUsable is always Y. No field of the reply is
@@ -756,19 +756,19 @@ Public Class clsFinacleXMLtransformation
 
                 ' Plus signs are stripped and the two balances are added as doubles. For example,
                 ' "+000000012345" and "+000000000500" sum to 12845.
-                Dim avbl As String = txtStampDestroyed.Replace("+", "")
-                Dim ftBaln As String = ftStampDestroyed.Replace("+", "")
-                Dim tosl As String = CStr(Convert.ToDouble(avbl) + Convert.ToDouble(ftBaln))
+                Dim avbl As String = strAvailableBalance.Replace("+", "")
+                Dim ftBaln As String = strFFDBalance.Replace("+", "")
+                Dim strFreeBalance As String = CStr(Convert.ToDouble(avbl) + Convert.ToDouble(ftBaln))
                 ' A decimal point is inserted two characters from the end, so 12845 becomes
                 ' "128.45" and -1234 becomes "-12.34". A sum between -99 and 99 is too short, so
                 ' Insert throws and the transformation error is returned.
-                tosl = tosl.Insert((tosl.Trim.Length - 2), ".")
+                strFreeBalance = strFreeBalance.Insert((strFreeBalance.Trim.Length - 2), ".")
                 AddXMLNode(xmlDocIntegraResponse, elementRootData, "Status", "S")
                 AddXMLNode(xmlDocIntegraResponse, elementRootData, "ErrorDesc", strErrorDescriptionText.Trim())
                 AddXMLNode(xmlDocIntegraResponse, elementRootData, "CustID", strCustId.Trim())
                 AddXMLNode(xmlDocIntegraResponse, elementRootData, "AccountNo", strAccountNo.Trim())
                 AddXMLNode(xmlDocIntegraResponse, elementRootData, "Currency", strAccountCurrency.Trim())
-                AddXMLNode(xmlDocIntegraResponse, elementRootData, "FreeBalance", tosl)
+                AddXMLNode(xmlDocIntegraResponse, elementRootData, "FreeBalance", strFreeBalance)
                 AddXMLNode(xmlDocIntegraResponse, elementRootData, "AccountUsable", strAccountUsable.Trim())
 
             Else

@@ -67,7 +67,7 @@ Public Class clsClientInfoFinacleXMLtransformation
     ''' </summary>
     Enum Stage_Name
         ToGetCustID = 1
-        CustomerRequestResposne = 2
+        CustomerRequestResponse = 2
         CountryCodeForNRI = 3
     End Enum
     ''' <summary>
@@ -86,7 +86,7 @@ Public Class clsClientInfoFinacleXMLtransformation
         Dim xmlDocIntegraResponse As New System.Xml.XmlDocument
 
         Try
-            clsWriteErrorLog.WriteLogFilethrd("Inside - clsClientInfoFinacleXMLtransformation-RequesXmlTransformation: ", "", CStr(0), xmlDocIntegraRequest.ToString(), "", "", "")
+            clsWriteErrorLog.WriteLogFilethrd("Inside - clsClientInfoFinacleXMLtransformation-RequesXmlTransformation: ", "", 0, xmlDocIntegraRequest.ToString(), "", "", "")
 
             'Add in DB
             objclsDBUpdate = New CommonLib.clsDBUpdate
@@ -97,7 +97,7 @@ Public Class clsClientInfoFinacleXMLtransformation
             Dim boolrequestxmlfinacletoSLIC As Boolean = True
 
             iTxnRefNum = iRequest_Id
-            Dim strSql As String = "", strCustid As String = ""
+            Dim strSql As String = "", strStatus As String = ""
 
             Select Case iInterface_Mode
 
@@ -111,7 +111,7 @@ Public Class clsClientInfoFinacleXMLtransformation
 
                     '//Create Customer Request XML for Integra
 
-                    CreateRequestClientInfoXml(xmlDocFinacleRequest, xmlDocIntegraRequest, 1)
+                    CreateRequestClientInfoXml(xmlDocFinacleRequest, xmlDocIntegraRequest, Stage_Name.ToGetCustID)
                    
                     ' The first outgoing envelope is stored as XML type 2; the numbered
                     ' customer-inquiry stages below start at 4 so they never overwrite it.
@@ -124,29 +124,29 @@ Public Class clsClientInfoFinacleXMLtransformation
                     xmlDocIntegraResponse = GetResponseFromFinacleByInterfaceName(xmlDocFinacleRequest, _
                                                                                xmlDocIntegraRequest, _
                                                                                iInterface_Mode, _
-                                                                                iRequest_Id, 1, 3)
+                                                                                iRequest_Id, Stage_Name.ToGetCustID, 3)
                     ' Mode 1 returns the rows from the account inquiry; column custid of the first
                     ' row doubles as the outcome marker, and the remaining rows carry one customer
                     ' id each.
                     Dim strSqlgetcustid As String = "Usp_GetPackageClientinfo @Request_ID=" & iRequest_Id & ",@mode=" & "1"
-                    Dim datatget1stpackage As DataTable = objDal.GetTableBySqlQuery(strSqlgetcustid, "tbl1stpackage", CShort(0))
-                    ' With no rows, the request is closed as Failed right away; strCustid stays
+                    Dim datatget1stpackage As DataTable = objDal.GetTableBySqlQuery(strSqlgetcustid, "tbl1stpackage", 0)
+                    ' With no rows, the request is closed as Failed right away; strStatus stays
                     ' empty, so the Else branch further down also runs and writes the same Failed
                     ' status again.
                     If datatget1stpackage.Rows.Count > 0 Then
                         '//If Success Get Response CusID
-                        strCustid = CStr(datatget1stpackage.Rows(0)("custid").ToString)
+                        strStatus = datatget1stpackage.Rows(0)("custid").ToString
                     Else
                         '//If fail, Proceed with Request Reset to Integration Backed..
                         Dim stgupdatefailstatus As String = "UspUpdateRequestStatus_clientinfo @Request_ID=" & iRequest_Id & ",@Request_Status=" & "3,@RquestStatusDateTimeColumnName='Request_CompleteTime',@status='Failed'"
-                        objDal.GetTableBySqlQuery(stgupdatefailstatus, "tblStatusclientinfo", CShort(0))
+                        objDal.GetTableBySqlQuery(stgupdatefailstatus, "tblStatusclientinfo", 0)
                     End If
 
 
                     ' Only the literal marker SUCCESS in the first row starts the per-customer
                     ' loop; any other value, including a customer id there, sends control to the
                     ' failure branch.
-                    If strCustid = "SUCCESS" Then
+                    If strStatus = "SUCCESS" Then
                         ' Each customer uses two consecutive type numbers, request then response.
                         ' With two customer ids the requests are stored as types 4 and 6 and the
                         ' responses are requested as types 5 and 7.
@@ -157,49 +157,49 @@ Public Class clsClientInfoFinacleXMLtransformation
                             If datarw("custid") <> "SUCCESS" Then
 
 
-                                Dim strsql1 As New Text.StringBuilder
-                                strsql1.Append("<XML>")
+                                Dim strCustidXml As New Text.StringBuilder
+                                strCustidXml.Append("<XML>")
                                 ' Escape turns characters such as < or & into entities so that
                                 ' LoadXml below can parse the one-element document.
-                                strsql1.Append("<Custid>" & System.Security.SecurityElement.Escape(datarw("custid").ToString) & "</Custid>")
+                                strCustidXml.Append("<Custid>" & System.Security.SecurityElement.Escape(datarw("custid").ToString) & "</Custid>")
 
-                                strsql1.Append("</XML>")
+                                strCustidXml.Append("</XML>")
                                 ' Replaces the content of the caller's inbound document with the
                                 ' single Custid element, because CreateRequestClientInfoXml stage
                                 ' 2 looks up Custid by tag name in that document.
-                                xmlDocIntegraRequest.LoadXml(strsql1.ToString)
+                                xmlDocIntegraRequest.LoadXml(strCustidXml.ToString)
 
-                                Dim XMLZAO As New System.Xml.XmlDocument
+                                Dim xmlDocCustomerRequest As New System.Xml.XmlDocument
 
 
-                                ' XMLZAO is filled in place by the builder; the return value is
-                                ' not needed because the same document object is changed.
-                                CreateRequestClientInfoXml(XMLZAO, xmlDocIntegraRequest, CInt(2))
+                                ' xmlDocCustomerRequest is filled in place by the builder; the
+                                ' return value is not needed because the same document object is
+                                ' changed.
+                                CreateRequestClientInfoXml(xmlDocCustomerRequest, xmlDocIntegraRequest, Stage_Name.CustomerRequestResponse)
                                 ' Stores this customer's envelope under the current even stage
                                 ' number before the counter moves on to the response slot.
-                                objclsDBUpdate.SaveRequestResponseXML(iRequest_Id, CInt(stage), XMLZAO.InnerXml)
+                                objclsDBUpdate.SaveRequestResponseXML(iRequest_Id, stage, xmlDocCustomerRequest.InnerXml)
                                 stage = stage + 1
                                 ' Type 2 passes the now-odd stage through as the request XML type,
                                 ' and the mode-2 query below reads back the row stored under that
                                 ' same number.
-                                xmlDocIntegraResponse = GetResponseFromFinacleByInterfaceName(XMLZAO, _
+                                xmlDocIntegraResponse = GetResponseFromFinacleByInterfaceName(xmlDocCustomerRequest, _
                                                                         xmlDocIntegraRequest, _
                                                                         iInterface_Mode, _
-                                                                         iRequest_Id, 2, CInt(stage))
+                                                                         iRequest_Id, Stage_Name.CustomerRequestResponse, stage)
                                 ' Mode 2 filtered by Request_XML_Type returns the status row for
                                 ' exactly this customer's response.
                                 Dim strsql2ndpackage As String = "Usp_GetPackageClientinfo @Request_ID=" & iRequest_Id.ToString & ",@mode=" & "2,@Request_XML_Type=" & stage.ToString
-                                Dim datatget2ndpackage As DataTable = objDal.GetTableBySqlQuery(strsql2ndpackage, "tbl2ndpackage", CShort(0))
+                                Dim datatget2ndpackage As DataTable = objDal.GetTableBySqlQuery(strsql2ndpackage, "tbl2ndpackage", 0)
 
                                 ' Read only while every earlier customer succeeded, so the first
                                 ' failure decides the final outcome; a missing status row counts
                                 ' as Failed.
-                                If strCustid = "SUCCESS" Then
-                                    strCustid = "Failed"
+                                If strStatus = "SUCCESS" Then
+                                    strStatus = "Failed"
                                     If datatget2ndpackage.Rows.Count > 0 Then
                                         '//If Success Get Response CusID
-                                        strCustid = CStr(datatget2ndpackage.Rows(0)("Status").ToString)
-                                    Else
+                                        strStatus = datatget2ndpackage.Rows(0)("Status").ToString
                                     End If
                                 End If
 
@@ -213,9 +213,9 @@ Public Class clsClientInfoFinacleXMLtransformation
                         ' Reached when the first row is not SUCCESS or when no rows came back; the
                         ' request is closed as Failed, and the consolidation below still runs on
                         ' whatever rows are stored.
-                        strCustid = "Failed"
+                        strStatus = "Failed"
                         Dim stgupdatefailstatus As String = "UspUpdateRequestStatus_clientinfo @Request_ID=" & iRequest_Id & ",@Request_Status=" & "3,@RquestStatusDateTimeColumnName='Request_CompleteTime',@status='Failed'"
-                        objDal.GetTableBySqlQuery(stgupdatefailstatus, "tblStatusclientinfo", CShort(0))
+                        objDal.GetTableBySqlQuery(stgupdatefailstatus, "tblStatusclientinfo", 0)
 
                     End If
 
@@ -228,10 +228,10 @@ Public Class clsClientInfoFinacleXMLtransformation
                 Case Else
                     'Raise Error, not supported in current version
                     boolrequestxmlfinacletoSLIC = False
-                    clsWriteErrorLog.WriteLogFilethrd("You are calling invalid Interface. : " & iRequest_Id & " in Client info RequestXmlTransformation: ", "", CStr(0), "", "", "", "")
+                    clsWriteErrorLog.WriteLogFilethrd("You are calling invalid Interface. : " & iRequest_Id & " in Client info RequestXmlTransformation: ", "", 0, "", "", "", "")
                     ' The message is longer than two characters, so GenerateErrorXml uses it as is
                     ' and skips the error-code lookup.
-                    xmlDocIntegraResponse = GenerateErrorXml(iInterface_Mode, CStr(0), "You are calling invalid Interface. Request ID: " & iRequest_Id & " in  Client info RequestXmlTransformation ")
+                    xmlDocIntegraResponse = GenerateErrorXml(iInterface_Mode, 0, "You are calling invalid Interface. Request ID: " & iRequest_Id & " in  Client info RequestXmlTransformation ")
                     'Error Need to be reponsed with Zero Value
             End Select
 
@@ -240,7 +240,7 @@ Public Class clsClientInfoFinacleXMLtransformation
             Dim strSqlconsolidate As String = "Usp_GetPackageClientinfo @Request_ID=" & iRequest_Id & ",@mode=" & "0"
             ' Mode 0 returns every stored output for the request; the row order from the procedure
             ' decides which holder becomes ClientInfo and which become joint holders.
-            Dim dataTbl0 As DataTable = objDal.GetTableBySqlQuery(strSqlconsolidate, "tblConsolidate", CShort(0))
+            Dim dataTbl0 As DataTable = objDal.GetTableBySqlQuery(strSqlconsolidate, "tblConsolidate", 0)
             Dim strxmlconsolidate As New Text.StringBuilder
             strxmlconsolidate.Append("<ClientRegistrationData>")
             If dataTbl0.Rows.Count > 0 Then
@@ -278,26 +278,26 @@ Public Class clsClientInfoFinacleXMLtransformation
 
             strxmlconsolidate.Append("</ClientRegistrationData>")
             'Save complete consolidation xml in Request Profile
-            clsWriteErrorLog.WriteLogFilethrd("Full consolidate xml: " & strxmlconsolidate.ToString, "", CStr(0), "", "", "", "")
+            clsWriteErrorLog.WriteLogFilethrd("Full consolidate xml: " & strxmlconsolidate.ToString, "", 0, "", "", "", "")
             ' XML type 1 holds the final merged document for the request, saved as a string.
             objclsDBUpdate.SaveRequestResponseXML(iRequest_Id, 1, strxmlconsolidate.ToString)
 
             ' Only the exact upper-case SUCCESS, whether from the marker row or the customer
             ' statuses, maps to Success; every other value, including an empty one, is written as
             ' Failed.
-            If strCustid = "SUCCESS" Then
-                strCustid = "Success"
+            If strStatus = "SUCCESS" Then
+                strStatus = "Success"
             Else
-                strCustid = "Failed"
+                strStatus = "Failed"
             End If
-            Dim stgupdatesucessstatus As String = "UspUpdateRequestStatus_clientinfo @Request_ID=" & iRequest_Id & ",@Request_Status=" & "3,@RquestStatusDateTimeColumnName='Request_CompleteTime',@status='" & strCustid & "'"
-            objDal.GetTableBySqlQuery(stgupdatesucessstatus, "tblStatusclientinfo", CShort(0))
-            clsWriteErrorLog.WriteLogFilethrd("Processing Complete : " & iRequest_Id & " in Client info  RequestXmlTransformation: ", "", CStr(0), "", "", "", "")
+            Dim stgupdatesucessstatus As String = "UspUpdateRequestStatus_clientinfo @Request_ID=" & iRequest_Id & ",@Request_Status=" & "3,@RquestStatusDateTimeColumnName='Request_CompleteTime',@status='" & strStatus & "'"
+            objDal.GetTableBySqlQuery(stgupdatesucessstatus, "tblStatusclientinfo", 0)
+            clsWriteErrorLog.WriteLogFilethrd("Processing Complete : " & iRequest_Id & " in Client info  RequestXmlTransformation: ", "", 0, "", "", "", "")
             ' Returns the document from the last connector call, or the invalid-interface error
             ' document, not the merged registration XML saved above.
             Return xmlDocIntegraResponse
         Catch ex As Exception
-            clsWriteErrorLog.WriteLogFilethrd("Error - RequesXmlTransformation: ", ex.StackTrace, CStr(Err.Number), ex.Message & " Source : " & ex.Source, "", "", "")
+            clsWriteErrorLog.WriteLogFilethrd("Error - RequesXmlTransformation: ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source, "", "", "")
             ' Error code 0 with a long custom message, so the error text comes from the message
             ' and no database lookup happens.
             xmlDocIntegraResponse = GenerateErrorXml(iInterface_Mode, 0, "Internal Error, please check error log for more details")
@@ -321,7 +321,7 @@ Public Class clsClientInfoFinacleXMLtransformation
         Dim xmlDocFinacleRequest As New System.Xml.XmlDocument
         Dim xmlDocIntegraResponse As New System.Xml.XmlDocument
         Try
-            clsWriteErrorLog.WriteLogFilethrd("Inside - clsClientInfoFinacleXMLtransformation-RequesXmlTransformation_CountryCodeNRI() : ", "", CStr(0), xmlDocIntegraRequest.ToString(), "", "", "")
+            clsWriteErrorLog.WriteLogFilethrd("Inside - clsClientInfoFinacleXMLtransformation-RequesXmlTransformation_CountryCodeNRI() : ", "", 0, xmlDocIntegraRequest.ToString(), "", "", "")
 
             'Add in DB
             objclsDBUpdate = New CommonLib.clsDBUpdate
@@ -344,7 +344,7 @@ Public Class clsClientInfoFinacleXMLtransformation
 
                     '//Create Customer Request XML for Integra
 
-                    CreateRequestClientInfoXml(xmlDocFinacleRequest, xmlDocIntegraRequest, 3)
+                    CreateRequestClientInfoXml(xmlDocFinacleRequest, xmlDocIntegraRequest, Stage_Name.CountryCodeForNRI)
 
                 Case Else
                     'Raise Error, not supported in current version
@@ -360,17 +360,17 @@ Public Class clsClientInfoFinacleXMLtransformation
                 xmlDocIntegraResponse = GetResponseFromFinacleByInterfaceName(xmlDocFinacleRequest, _
                                                                            xmlDocIntegraRequest, _
                                                                            iInterface_Mode, _
-                                                                            iRequest_Id, 3, 3)
+                                                                            iRequest_Id, Stage_Name.CountryCodeForNRI, 3)
 
             Else
-                clsWriteErrorLog.WriteLogFilethrd("You are calling invalid Interface. : " & iRequest_Id & " in Customer Packet RequesXmlTransformation_CountryCodeNRI: ", "", CStr(0), "", "", "", "")
+                clsWriteErrorLog.WriteLogFilethrd("You are calling invalid Interface. : " & iRequest_Id & " in Customer Packet RequesXmlTransformation_CountryCodeNRI: ", "", 0, "", "", "", "")
                 ' An empty error code with a long custom message still yields a Status F document
                 ' carrying that message.
                 xmlDocIntegraResponse = GenerateErrorXml(iInterface_Mode, "", "You are calling invalid Interface.")
             End If
 
             Dim strSqlconsolidatecp As String = "Usp_GetPackageClientinfo @Request_ID=" & iRequest_Id & ",@mode=" & "0"
-            Dim datatableresponse_cp As DataTable = objDal.GetTableBySqlQuery(strSqlconsolidatecp, "tblCustomerPacket", CShort(0))
+            Dim datatableresponse_cp As DataTable = objDal.GetTableBySqlQuery(strSqlconsolidatecp, "tblCustomerPacket", 0)
 
             Dim strxmlconsolidate_cp As New Text.StringBuilder
             strxmlconsolidate_cp.Append("<CustomerPacketResponse>")
@@ -388,19 +388,19 @@ Public Class clsClientInfoFinacleXMLtransformation
 
             strxmlconsolidate_cp.Append("</CustomerPacketResponse>")
             'Save complete consolidation xml in Request Profile
-            clsWriteErrorLog.WriteLogFilethrd("Final xml for Request Id - " & iRequest_Id & " : " & strxmlconsolidate_cp.ToString, "", CStr(0), "", "", "", "")
+            clsWriteErrorLog.WriteLogFilethrd("Final xml for Request Id - " & iRequest_Id & " : " & strxmlconsolidate_cp.ToString, "", 0, "", "", "", "")
             ' Overwrites XML type 1 with the wrapped output, the same slot the catch block uses
             ' for the error document.
             objclsDBUpdate.SaveRequestResponseXML(iRequest_Id, 1, strxmlconsolidate_cp.ToString)
             ' The request is closed with status 3 whatever the outcome; unlike the client-info
             ' flow, no Success or Failed text is written here.
             objclsDBUpdate.UpdateRequestStatusByReqId(iRequest_Id, 3, "Request_CompleteTime")
-            clsWriteErrorLog.WriteLogFilethrd("Processing Complete : " & iRequest_Id & " in Customer Packet RequesXmlTransformation_CountryCodeNRI: ", "", CStr(0), "", "", "", "")
+            clsWriteErrorLog.WriteLogFilethrd("Processing Complete : " & iRequest_Id & " in Customer Packet RequesXmlTransformation_CountryCodeNRI: ", "", 0, "", "", "", "")
             Return xmlDocIntegraResponse
 
 
         Catch ex As Exception
-            clsWriteErrorLog.WriteLogFilethrd("Error in RequesXmlTransformation_CountryCodeNRI() - RequesXmlTransformation: ", ex.StackTrace, CStr(Err.Number), ex.Message & " Source : " & ex.Source, "", "", "")
+            clsWriteErrorLog.WriteLogFilethrd("Error in RequesXmlTransformation_CountryCodeNRI() - RequesXmlTransformation: ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source, "", "", "")
             xmlDocIntegraResponse = GenerateErrorXml(iInterface_Mode, 0, "Internal Error, please check error log for more details")
             objclsDBUpdate.SaveRequestResponseXML(iRequest_Id, 1, xmlDocIntegraResponse.InnerXml)
             Return xmlDocIntegraResponse
@@ -436,7 +436,7 @@ Public Class clsClientInfoFinacleXMLtransformation
             ' Stage 1 is the account-number script request; stages 2 and 3 are both customer
             ' inquiries and differ only in which inbound tag supplies the customer id.
             Select Case StageName
-                Case 1
+                Case Stage_Name.ToGetCustID
                     ' The envelope is built as plain text with single-quoted attributes; the outer
                     ' SOAP part is parsed by LoadXml at the end, while the inner request travels
                     ' as text.
@@ -510,7 +510,7 @@ Public Class clsClientInfoFinacleXMLtransformation
 
                 ' Customer inquiry built from the one-element Custid document that
                 ' RequesXmlTransformation writes into xmlComeFromIntegra for each customer.
-                Case 2
+                Case Stage_Name.CustomerRequestResponse
                     sFinacleXML.Append(" <soapenv:Envelope xmlns:soapenv='http://schemas.xmlsoap.org/soap/envelope/' xmlns:web='http://webservice.fiusb.ci.infosys.com'>")
                     sFinacleXML.Append("  <soapenv:Header/>")
                     sFinacleXML.Append(" <soapenv:Body>")
@@ -569,7 +569,7 @@ Public Class clsClientInfoFinacleXMLtransformation
 
                 ' Same customer inquiry as stage 2, but the id is read from the inbound InfinityID
                 ' element of the country-code request.
-                Case 3
+                Case Stage_Name.CountryCodeForNRI
                     sFinacleXML.Append(" <soapenv:Envelope xmlns:soapenv='http://schemas.xmlsoap.org/soap/envelope/' xmlns:web='http://webservice.fiusb.ci.infosys.com'>")
                     sFinacleXML.Append("  <soapenv:Header/>")
                     sFinacleXML.Append(" <soapenv:Body>")
@@ -636,8 +636,8 @@ Public Class clsClientInfoFinacleXMLtransformation
 
             Return xmlDocFinacleRequest
         Catch ex As Exception
-            clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestClientInfoXml: ", ex.StackTrace, CStr(Err.Number), ex.Message & " Source : " & ex.Source, "", "", "")
-            clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestClientInfoXml: ", "", "", xmlDocFinacleRequest.OuterXml.ToString, "", "", "")
+            clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestClientInfoXml: ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source, "", "", "")
+            clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestClientInfoXml: ", "", "", xmlDocFinacleRequest.OuterXml, "", "", "")
             ' The partially built document has already been logged, so the caller's catch only
             ' needs to build the error response.
             Throw ex
@@ -671,11 +671,11 @@ Public Class clsClientInfoFinacleXMLtransformation
             Dim strSegment As String = String.Empty
             Dim strCustId As String = String.Empty
             Dim strAccNum As String = ""
-            Dim boolIsOdd As Boolean
+            Dim boolIsPositive As Boolean
             ' Orderno must parse as a number or CLng throws before this query; the first returned
             ' row supplies the scheme bank account codes.
             sqlcmd = "uspgetAMCSchemeDetails " & iOrderNo
-            dtCuSTID = cldal.GetTableBySqlQuery(sqlcmd, "OrderDetails", CShort(0))
+            dtCuSTID = cldal.GetTableBySqlQuery(sqlcmd, "OrderDetails", 0)
             If Not dtCuSTID Is Nothing Then
                 If dtCuSTID.Rows.Count > 0 Then
                     ' MF keeps the inbound account number as the customer id.
@@ -737,71 +737,71 @@ Public Class clsClientInfoFinacleXMLtransformation
             Dim iAmount As Double = 0
             ' An unparseable or empty amount leaves iAmount at 0 rather than failing.
             Double.TryParse(xmlComeFromIntegra.GetElementsByTagName("TxnAmount").Item(0).InnerText, iAmount)
-            boolIsOdd = iAmount > 0
+            boolIsPositive = iAmount > 0
             ' Positive amounts are scaled by 100, so 250.5 becomes 25050; zero and negative
             ' amounts are sent unscaled.
-            If boolIsOdd Then iAmount = iAmount * 100
+            If boolIsPositive Then iAmount = iAmount * 100
             Dim sFinacleXML As New Text.StringBuilder
             Try
                 ' Each field element repeats a fixed attribute set copied verbatim; only the
                 ' element text varies per request, and values are escaped so the fragment parses.
-                sFinacleXML.Append("<MessageType DEFAULT=" & Chr(34) & "1200" & Chr(34) & " DT=" & Chr(34) & "numeric" & Chr(34) & " LSP=" & Chr(34) & "0" & Chr(34) & " MNL=" & Chr(34) & "4" & Chr(34) & " MXL=" & Chr(34) & "4" & Chr(34) & " PL=" & Chr(34) & "4" & Chr(34) & " PRE=" & Chr(34) & "mandatory" & Chr(34) & ">" & System.Security.SecurityElement.Escape(xmlFinacleDefaultParam.GetElementsByTagName("MessageType")(0).InnerText) & "</MessageType>")
+                sFinacleXML.Append("<MessageType DEFAULT=""1200"" DT=""numeric"" LSP=""0"" MNL=""4"" MXL=""4"" PL=""4"" PRE=""mandatory"">" & System.Security.SecurityElement.Escape(xmlFinacleDefaultParam.GetElementsByTagName("MessageType")(0).InnerText) & "</MessageType>")
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "2", "Step 2", "", "", "")
 
-                sFinacleXML.Append("<CustID DT=" & Chr(34) & "numeric" & Chr(34) & " IND=" & Chr(34) & "2" & Chr(34) & " LSP=" & Chr(34) & "2" & Chr(34) & " MNL=" & Chr(34) & "12" & Chr(34) & " MXL=" & Chr(34) & "19" & Chr(34) & " PL=" & Chr(34) & "19" & Chr(34) & " PRE=" & Chr(34) & "optional" & Chr(34) & ">" & System.Security.SecurityElement.Escape(strCustId) & "</CustID>")
+                sFinacleXML.Append("<CustID DT=""numeric"" IND=""2"" LSP=""2"" MNL=""12"" MXL=""19"" PL=""19"" PRE=""optional"">" & System.Security.SecurityElement.Escape(strCustId) & "</CustID>")
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "3", "Step 3", "", "", "")
                 ' MF takes its processing code from the interface parameters, while MF-AMC always
                 ' sends the literal 490000.
                 If strTxnCode.ToUpper = "MF" Then
-                    sFinacleXML.Append("<ProcCode DEFAULT=" & Chr(34) & "480000" & Chr(34) & " DT=" & Chr(34) & "numeric" & Chr(34) & " IND=" & Chr(34) & "3" & Chr(34) & " LSP=" & Chr(34) & "0" & Chr(34) & " MNL=" & Chr(34) & "6" & Chr(34) & " MXL=" & Chr(34) & "6" & Chr(34) & " PL=" & Chr(34) & "6" & Chr(34) & " PRE=" & Chr(34) & "mandatory" & Chr(34) & ">" & System.Security.SecurityElement.Escape(xmlFinacleDefaultParam.GetElementsByTagName("ProcCode")(0).InnerText) & "</ProcCode>")
+                    sFinacleXML.Append("<ProcCode DEFAULT=""480000"" DT=""numeric"" IND=""3"" LSP=""0"" MNL=""6"" MXL=""6"" PL=""6"" PRE=""mandatory"">" & System.Security.SecurityElement.Escape(xmlFinacleDefaultParam.GetElementsByTagName("ProcCode")(0).InnerText) & "</ProcCode>")
                 ElseIf strTxnCode.ToUpper = "MF-AMC" Then
-                    sFinacleXML.Append("<ProcCode DEFAULT=" & Chr(34) & "490000" & Chr(34) & " DT=" & Chr(34) & "numeric" & Chr(34) & " IND=" & Chr(34) & "3" & Chr(34) & " LSP=" & Chr(34) & "0" & Chr(34) & " MNL=" & Chr(34) & "6" & Chr(34) & " MXL=" & Chr(34) & "6" & Chr(34) & " PL=" & Chr(34) & "6" & Chr(34) & " PRE=" & Chr(34) & "mandatory" & Chr(34) & ">490000</ProcCode>")
+                    sFinacleXML.Append("<ProcCode DEFAULT=""490000"" DT=""numeric"" IND=""3"" LSP=""0"" MNL=""6"" MXL=""6"" PL=""6"" PRE=""mandatory"">490000</ProcCode>")
                 End If
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "4", "Step 4", "", "", "")
                 ' The amount is written with Double.ToString, so any fraction left after scaling
                 ' appears with a decimal separator in the field.
-                sFinacleXML.Append("<TRANAMT DT=" & Chr(34) & "numeric" & Chr(34) & " IND=" & Chr(34) & "4" & Chr(34) & " LSP=" & Chr(34) & "0" & Chr(34) & " MNL=" & Chr(34) & "16" & Chr(34) & " MXL=" & Chr(34) & "16" & Chr(34) & " PL=" & Chr(34) & "16" & Chr(34) & " PRE=" & Chr(34) & "mandatory" & Chr(34) & ">" & iAmount.ToString & "</TRANAMT>")
+                sFinacleXML.Append("<TRANAMT DT=""numeric"" IND=""4"" LSP=""0"" MNL=""16"" MXL=""16"" PL=""16"" PRE=""mandatory"">" & iAmount.ToString & "</TRANAMT>")
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "5", "Step 5", "", "", "")
                 'For PDC Scenario
-                sFinacleXML.Append("<AuthNum DT=" & Chr(34) & "alphabetnumericspaces" & Chr(34) & " IND=" & Chr(34) & "11" & Chr(34) & " LSP=" & Chr(34) & "0" & Chr(34) & " MNL=" & Chr(34) & "12" & Chr(34) & " MXL=" & Chr(34) & "12" & Chr(34) & " PL=" & Chr(34) & "12" & Chr(34) & " PRE=" & Chr(34) & "mandatory" & Chr(34) & ">" & iRequest_Id.ToString.PadLeft(12, "0"c) & "</AuthNum>")
+                sFinacleXML.Append("<AuthNum DT=""alphabetnumericspaces"" IND=""11"" LSP=""0"" MNL=""12"" MXL=""12"" PL=""12"" PRE=""mandatory"">" & iRequest_Id.ToString.PadLeft(12, "0"c) & "</AuthNum>")
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "6", "Step 6", "", "", "")
                 ' HH is the 24-hour hour, so 15:30:45 is written as 153045 after the date digits.
-                sFinacleXML.Append("<LocalTxnDtTime DT=" & Chr(34) & "numeric" & Chr(34) & " IND=" & Chr(34) & "12" & Chr(34) & " LSP=" & Chr(34) & "0" & Chr(34) & " MNL=" & Chr(34) & "14" & Chr(34) & " MXL=" & Chr(34) & "14" & Chr(34) & " PL=" & Chr(34) & "14" & Chr(34) & " PRE=" & Chr(34) & "mandatory" & Chr(34) & ">" & DateTime.Now.ToString("yyyyMMddHHmmss") & "</LocalTxnDtTime>") ' for PDC, 
+                sFinacleXML.Append("<LocalTxnDtTime DT=""numeric"" IND=""12"" LSP=""0"" MNL=""14"" MXL=""14"" PL=""14"" PRE=""mandatory"">" & DateTime.Now.ToString("yyyyMMddHHmmss") & "</LocalTxnDtTime>") ' for PDC, 
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "7", "Step 7", "", "", "")
-                sFinacleXML.Append("<CaptureDt DT=" & Chr(34) & "date" & Chr(34) & " IND=" & Chr(34) & "17" & Chr(34) & " LSP=" & Chr(34) & "0" & Chr(34) & " MNL=" & Chr(34) & "8" & Chr(34) & " MXL=" & Chr(34) & "8" & Chr(34) & " PL=" & Chr(34) & "8" & Chr(34) & " PRE=" & Chr(34) & "mandatory" & Chr(34) & ">" & DateTime.Now.ToString("yyyyMMdd") & "</CaptureDt>") ' for PDC, 
+                sFinacleXML.Append("<CaptureDt DT=""date"" IND=""17"" LSP=""0"" MNL=""8"" MXL=""8"" PL=""8"" PRE=""mandatory"">" & DateTime.Now.ToString("yyyyMMdd") & "</CaptureDt>") ' for PDC, 
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "8", "Step 8", "", "", "")
 
-                sFinacleXML.Append("<FuncCode DT=" & Chr(34) & "numeric" & Chr(34) & " IND=" & Chr(34) & "24" & Chr(34) & " LSP=" & Chr(34) & "0" & Chr(34) & " MNL=" & Chr(34) & "3" & Chr(34) & " MXL=" & Chr(34) & "3" & Chr(34) & " PL=" & Chr(34) & "3" & Chr(34) & " PRE=" & Chr(34) & "mandatory" & Chr(34) & ">" & System.Security.SecurityElement.Escape(xmlFinacleDefaultParam.GetElementsByTagName("FuncCode").Item(0).InnerText) & "</FuncCode>")
+                sFinacleXML.Append("<FuncCode DT=""numeric"" IND=""24"" LSP=""0"" MNL=""3"" MXL=""3"" PL=""3"" PRE=""mandatory"">" & System.Security.SecurityElement.Escape(xmlFinacleDefaultParam.GetElementsByTagName("FuncCode").Item(0).InnerText) & "</FuncCode>")
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "9", "Step 9", "", "", "")
 
-                sFinacleXML.Append("<AcqInstIdenCode DT=" & Chr(34) & "numeric" & Chr(34) & " IND=" & Chr(34) & "32" & Chr(34) & " LSP=" & Chr(34) & "2" & Chr(34) & " MNL=" & Chr(34) & "1" & Chr(34) & " MXL=" & Chr(34) & "11" & Chr(34) & " PL=" & Chr(34) & "6" & Chr(34) & " PRE=" & Chr(34) & "mandatory" & Chr(34) & ">" & System.Security.SecurityElement.Escape(xmlFinacleDefaultParam.GetElementsByTagName("AcqInstIdenCode").Item(0).InnerText) & "</AcqInstIdenCode>")
+                sFinacleXML.Append("<AcqInstIdenCode DT=""numeric"" IND=""32"" LSP=""2"" MNL=""1"" MXL=""11"" PL=""6"" PRE=""mandatory"">" & System.Security.SecurityElement.Escape(xmlFinacleDefaultParam.GetElementsByTagName("AcqInstIdenCode").Item(0).InnerText) & "</AcqInstIdenCode>")
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "10", "Step 10", "", "", "")
 
-                sFinacleXML.Append("<INR DT=" & Chr(34) & "alphabet" & Chr(34) & " IND=" & Chr(34) & "49" & Chr(34) & " LSP=" & Chr(34) & "0" & Chr(34) & " MNL=" & Chr(34) & "3" & Chr(34) & " MXL=" & Chr(34) & "3" & Chr(34) & " PL=" & Chr(34) & "3" & Chr(34) & " PRE=" & Chr(34) & "mandatory" & Chr(34) & ">" & System.Security.SecurityElement.Escape(xmlFinacleDefaultParam.GetElementsByTagName("CurDef").Item(0).InnerText) & "</INR>")
+                sFinacleXML.Append("<INR DT=""alphabet"" IND=""49"" LSP=""0"" MNL=""3"" MXL=""3"" PL=""3"" PRE=""mandatory"">" & System.Security.SecurityElement.Escape(xmlFinacleDefaultParam.GetElementsByTagName("CurDef").Item(0).InnerText) & "</INR>")
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "11", "Step 11", "", "", "")
                 'Changes
                 If strTxnCode.ToUpper = "MF" Then
                     ' MF and MF-AMC send the same account-number value under different IND
                     ' attributes, 102 and 103.
-                    sFinacleXML.Append("<AccNum DT=" & Chr(34) & "alphabetnumericspaces" & Chr(34) & " IND=" & Chr(34) & "102" & Chr(34) & " LSP=" & Chr(34) & "2" & Chr(34) & " MNL=" & Chr(34) & "1" & Chr(34) & " MXL=" & Chr(34) & "38" & Chr(34) & " PL=" & Chr(34) & "" & Chr(34) & " PRE=" & Chr(34) & "mandatory" & Chr(34) & ">" & System.Security.SecurityElement.Escape(strAccNum) & "</AccNum>")
+                    sFinacleXML.Append("<AccNum DT=""alphabetnumericspaces"" IND=""102"" LSP=""2"" MNL=""1"" MXL=""38"" PL="""" PRE=""mandatory"">" & System.Security.SecurityElement.Escape(strAccNum) & "</AccNum>")
                 ElseIf strTxnCode.ToUpper = "MF-AMC" Then
-                    sFinacleXML.Append("<AccNum DT=" & Chr(34) & "alphabetnumericspaces" & Chr(34) & " IND=" & Chr(34) & "103" & Chr(34) & " LSP=" & Chr(34) & "2" & Chr(34) & " MNL=" & Chr(34) & "1" & Chr(34) & " MXL=" & Chr(34) & "38" & Chr(34) & " PL=" & Chr(34) & "" & Chr(34) & " PRE=" & Chr(34) & "mandatory" & Chr(34) & ">" & System.Security.SecurityElement.Escape(strAccNum) & "</AccNum>")
+                    sFinacleXML.Append("<AccNum DT=""alphabetnumericspaces"" IND=""103"" LSP=""2"" MNL=""1"" MXL=""38"" PL="""" PRE=""mandatory"">" & System.Security.SecurityElement.Escape(strAccNum) & "</AccNum>")
                 End If
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "12", "Step 12", "", "", "")
 
-                sFinacleXML.Append("<DeliveryChannelCtrlID DT=" & Chr(34) & "alphabetnumericspecial" & Chr(34) & " IND=" & Chr(34) & "123" & Chr(34) & " LSP=" & Chr(34) & "3" & Chr(34) & " MNL=" & Chr(34) & "1" & Chr(34) & " MXL=" & Chr(34) & "999" & Chr(34) & " PL=" & Chr(34) & "3" & Chr(34) & " PRE=" & Chr(34) & "mandatory" & Chr(34) & ">" & System.Security.SecurityElement.Escape(xmlFinacleDefaultParam.GetElementsByTagName("DeliveryChannelCtrlID")(0).InnerText) & "</DeliveryChannelCtrlID>")
+                sFinacleXML.Append("<DeliveryChannelCtrlID DT=""alphabetnumericspecial"" IND=""123"" LSP=""3"" MNL=""1"" MXL=""999"" PL=""3"" PRE=""mandatory"">" & System.Security.SecurityElement.Escape(xmlFinacleDefaultParam.GetElementsByTagName("DeliveryChannelCtrlID")(0).InnerText) & "</DeliveryChannelCtrlID>")
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "13", "Step 13", "", "", "")
 
                 ' Narration is required in the inbound document; a missing element makes Item(0)
                 ' fail and the inner catch logs the partial fragment.
-                sFinacleXML.Append("<AddnDataPvt125 MXL=" & Chr(34) & "999" & Chr(34) & " MNL=" & Chr(34) & "1" & Chr(34) & " DT=" & Chr(34) & "alphabetnumericspecialspaces" & Chr(34) & " PL=" & Chr(34) & "720" & Chr(34) & " LSP=" & Chr(34) & "3" & Chr(34) & " IND=" & Chr(34) & "125" & Chr(34) & " PRE=" & Chr(34) & "optional" & Chr(34) & ">" & System.Security.SecurityElement.Escape(xmlComeFromIntegra.GetElementsByTagName("Narration")(0).InnerText) & "</AddnDataPvt125>")
+                sFinacleXML.Append("<AddnDataPvt125 MXL=""999"" MNL=""1"" DT=""alphabetnumericspecialspaces"" PL=""720"" LSP=""3"" IND=""125"" PRE=""optional"">" & System.Security.SecurityElement.Escape(xmlComeFromIntegra.GetElementsByTagName("Narration")(0).InnerText) & "</AddnDataPvt125>")
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "14", "Step 14", "", "", "")
                 ' Setting InnerXml parses the concatenated fragment under the XML root, which is
                 ' why every variable value above is escaped first.
                 xmlElemRoot.InnerXml = sFinacleXML.ToString
                 clsWriteErrorLog.WriteLogFilethrd("Msg-CreateRequestDataBlockAccountBalanceTransferXml: ", "StackTrace : " & sFinacleXML.ToString, "15", "Step 15", "", "", "")
             Catch ex As Exception
-                clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestDataBlockAccountBalanceTransferXml: ", ex.StackTrace, CStr(Err.Number), ex.Message & " Source : " & ex.Source, sFinacleXML.ToString, "", "")
+                clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestDataBlockAccountBalanceTransferXml: ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source, sFinacleXML.ToString, "", "")
                 Throw ex
             End Try
             Return xmlDocFinacleRequest
@@ -827,14 +827,13 @@ Public Class clsClientInfoFinacleXMLtransformation
         ' unknown type returns an empty document. Any exception becomes an error document with the
         ' communication-failure code instead of being rethrown.
         Dim xmlDocFinacleResponse As New System.Xml.XmlDocument
-        Dim xmlDocFinacleResponseInner As New System.Xml.XmlDocument
 
         '/Initialize the Instance for Connector
         Dim objFinacleConnector As New clsFinacleConnector
         Try
 
-            clsWriteErrorLog.WriteLogFilethrd("Inside - GetResponseFromFinacleByInterfaceName-RequesXmlTransformation: requestid " & iRequest_Id.ToString & " type=" & type.ToString, "", CStr(0), xmlDocFinacleRequest.InnerXml.ToString, "", "", "")
-            ' Compared against the Stage_Name values, so callers pass 1, 2 or 3 as plain integers.
+            clsWriteErrorLog.WriteLogFilethrd("Inside - GetResponseFromFinacleByInterfaceName-RequesXmlTransformation: requestid " & iRequest_Id.ToString & " type=" & type.ToString, "", 0, xmlDocFinacleRequest.InnerXml, "", "", "")
+            ' Compared against the Stage_Name values that the callers pass.
             Select Case type
 
                 Case Stage_Name.ToGetCustID
@@ -844,20 +843,16 @@ Public Class clsClientInfoFinacleXMLtransformation
                     ' AccountInfo.
                     xmlDocFinacleResponse = objFinacleConnector.GetFinacleResponseClientInfo(xmlDocFinacleRequest, xmlComeFromIntegra, xmlFinacleDefaultParam, iInterface_Mode, iRequest_Id, type, 3)
 
-                        xmlDocFinacleResponseInner = xmlDocFinacleResponse
-
-                Case Stage_Name.CustomerRequestResposne
+                Case Stage_Name.CustomerRequestResponse
                     xmlDocFinacleResponse = objFinacleConnector.GetFinacleResponseClientInfo(xmlDocFinacleRequest, xmlComeFromIntegra, xmlFinacleDefaultParam, iInterface_Mode, iRequest_Id, type, requestxmltype)
-                    xmlDocFinacleResponseInner = xmlDocFinacleResponse
                 Case Stage_Name.CountryCodeForNRI
                     xmlDocFinacleResponse = objFinacleConnector.GetFinacleResponseClientInfo(xmlDocFinacleRequest, xmlComeFromIntegra, xmlFinacleDefaultParam, iInterface_Mode, iRequest_Id, type, requestxmltype)
-                    xmlDocFinacleResponseInner = xmlDocFinacleResponse
             End Select
 
 
             ' Returned as is; whether the call succeeded is read later from the database, not from
             ' this document.
-            Return xmlDocFinacleResponseInner
+            Return xmlDocFinacleResponse
         Catch ex As Exception
             ' Only the code is passed, so GenerateErrorXml looks up the description in the
             ' database and prefixes it when the code reads COMMUNICATIONFAILED.
@@ -938,7 +933,7 @@ Public Class clsClientInfoFinacleXMLtransformation
                 AddXMLNode(xmlDocIntegraResponse, xmlElemData, "AccountUsable", AccountUsable.Trim)
             Else
                 AddXMLNode(xmlDocIntegraResponse, xmlElemData, "Status", "F")
-                AddXMLNode(xmlDocIntegraResponse, xmlElemData, "ErrorDesc", CStr(strErrorDesc))
+                AddXMLNode(xmlDocIntegraResponse, xmlElemData, "ErrorDesc", strErrorDesc)
             End If
 
 
@@ -994,10 +989,10 @@ Public Class clsClientInfoFinacleXMLtransformation
                 AddXMLNode(xmlDocIntegraResponse, xmlElemData, "ErrorDesc", strErrorDesc.Trim)
                 ' A success response must contain AuthNum; if it is missing, Item(0) fails and the
                 ' catch returns the transformation-error document.
-                AddXMLNode(xmlDocIntegraResponse, xmlElemData, "RefNo", CStr(xmlDocFinacleResponse.GetElementsByTagName("AuthNum").Item(0).InnerText))
+                AddXMLNode(xmlDocIntegraResponse, xmlElemData, "RefNo", xmlDocFinacleResponse.GetElementsByTagName("AuthNum").Item(0).InnerText)
             Else
                 AddXMLNode(xmlDocIntegraResponse, xmlElemData, "Status", "F")
-                AddXMLNode(xmlDocIntegraResponse, xmlElemData, "ErrorDesc", CStr(strErrorDesc))
+                AddXMLNode(xmlDocIntegraResponse, xmlElemData, "ErrorDesc", strErrorDesc)
             End If
 
 
@@ -1044,7 +1039,7 @@ Public Class clsClientInfoFinacleXMLtransformation
         End If
 
         AddXMLNode(xmlDocIntegraResponse, xmlElemData, "Status", "F")
-        AddXMLNode(xmlDocIntegraResponse, xmlElemData, "ErrorDesc", CStr(strErrorDesc))
+        AddXMLNode(xmlDocIntegraResponse, xmlElemData, "ErrorDesc", strErrorDesc)
 
         Return xmlDocIntegraResponse
 
@@ -1206,10 +1201,10 @@ Public Class clsClientInfoFinacleXMLtransformation
         ' type empty. The document argument is not changed.
         Dim strRequestType As String = ""
         Select Case iInterface_Mode
-            Case CInt(Interface_Name.AccountBalance)
+            Case Interface_Name.AccountBalance
                 strRequestType = "GetAccountBalance"
 
-            Case CInt(Interface_Name.AccountBalanceTransfer)
+            Case Interface_Name.AccountBalanceTransfer
                 strRequestType = "AccountBalanceTransfer"
 
         End Select

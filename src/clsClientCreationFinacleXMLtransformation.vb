@@ -50,7 +50,7 @@ Public Class clsClientCreationFinacleXMLtransformation
     ''' </summary>
     Public Enum Stage_Name
         ToGetCustID = 1
-        CustomerRequestResposne = 2
+        CustomerRequestResponse = 2
 
     End Enum
 #End Region
@@ -110,7 +110,7 @@ Public Class clsClientCreationFinacleXMLtransformation
             Dim xmlFinacleRequest As XmlDocument = New XmlDocument()
             Dim xmlFinacleResponse As XmlDocument = New XmlDocument()
             iTxnRefNum = iRequest_Id '' store request id to track the request throgh CVL
-            Dim customerid As String = ""
+            Dim strStatus As String = ""
             Dim errormessage As String = ""
 
             Const strCVLTransaction_Tabel As String = "CVL_Transaction"
@@ -126,7 +126,7 @@ Public Class clsClientCreationFinacleXMLtransformation
 
                     ' The builder fills xmlFinacleRequest in place through LoadXml, so its return
                     ' value is not needed here.
-                    CreateRequestClientCreationXml(xmlFinacleRequest, xmlDocIntegraRequest, 1)
+                    CreateRequestClientCreationXml(xmlFinacleRequest, xmlDocIntegraRequest, Stage_Name.ToGetCustID)
 
                     ' Saves the account-inquiry request under XML type 2 before it is sent.
                     objclsDBUpdate.SaveRequestResponseXML(iRequest_Id, 2, xmlFinacleRequest.InnerXml)
@@ -134,15 +134,15 @@ Public Class clsClientCreationFinacleXMLtransformation
                     ' The outcome of this call is read back by the database query that follows,
                     ' not by parsing this reply. The reply is only kept as the value to return if
                     ' no holder inquiry runs.
-                    xmlFinacleResponse = GetResponseFromFinacleByInterfaceName(xmlFinacleRequest, xmlDocIntegraRequest, iInterface_Mode, iRequest_Id, 1, 3)
+                    xmlFinacleResponse = GetResponseFromFinacleByInterfaceName(xmlFinacleRequest, xmlDocIntegraRequest, iInterface_Mode, iRequest_Id, Stage_Name.ToGetCustID, 3)
                     ' Mode 1 returns the customer ids for the request, and the first row's custid
                     ' decides the path: the text SUCCESS continues, anything else fails the
-                    ' request. With no rows, customerid stays empty, so the failure status is
+                    ' request. With no rows, strStatus stays empty, so the failure status is
                     ' written here and again in the Else branch below.
                     sSql = "Usp_GetPackageClientinfo @Request_ID=" & iRequest_Id & ",@mode=1"
                     dt = objDal.GetTableBySqlQuery(sSql, "tbl1stpackage")
                     If dt.Rows.Count > 0 Then
-                        customerid = dt.Rows(0)("custid").ToString()
+                        strStatus = dt.Rows(0)("custid").ToString()
                     Else
                         Dim sSqlStatus As String = "UspUpdateRequestStatus_clientinfo @Request_ID=" & iRequest_Id & ",@Request_Status=3,@RquestStatusDateTimeColumnName='Request_CompleteTime',@status='Failed'"
                         objDal.GetTableBySqlQuery(sSqlStatus, "tblStatusclientinfo")
@@ -153,7 +153,7 @@ Public Class clsClientCreationFinacleXMLtransformation
                     ' moves by two per holder. The first holder saves its request as type 4,
                     ' fetches and checks type 5, and leaves Lsequence at 6; the second holder uses
                     ' 6 and 7. Rows marked SUCCESS are skipped and use no numbers.
-                    If customerid = "SUCCESS" Then
+                    If strStatus = "SUCCESS" Then
                         'We are use this for loop only for now.
                         Dim Lsequence As Integer = 4
 
@@ -174,25 +174,24 @@ Public Class clsClientCreationFinacleXMLtransformation
                                 xmlDocIntegraRequest.LoadXml(sqlCust.ToString())
 
                                 Dim xmlFinacleRequestSecondPackage As XmlDocument = New XmlDocument()
-                                CreateRequestClientCreationXml(xmlFinacleRequestSecondPackage, xmlDocIntegraRequest, 2)
+                                CreateRequestClientCreationXml(xmlFinacleRequestSecondPackage, xmlDocIntegraRequest, Stage_Name.CustomerRequestResponse)
                                 ' The request is saved under the current, even, sequence number.
                                 objclsDBUpdate.SaveRequestResponseXML(iRequest_Id, Lsequence, xmlFinacleRequestSecondPackage.InnerXml)
                                 Lsequence = Lsequence + 1
                                 ' The sequence number is passed already incremented, so the
                                 ' connector receives the odd number (5, 7, …) that the status
                                 ' query below reads.
-                                xmlFinacleResponse = GetResponseFromFinacleByInterfaceName(xmlFinacleRequestSecondPackage, xmlDocIntegraRequest, iInterface_Mode, iRequest_Id, 2, (Lsequence))
+                                xmlFinacleResponse = GetResponseFromFinacleByInterfaceName(xmlFinacleRequestSecondPackage, xmlDocIntegraRequest, iInterface_Mode, iRequest_Id, Stage_Name.CustomerRequestResponse, Lsequence)
 
                                 ' Mode 2 reads the status stored under that same odd XML type.
                                 Dim sSqlLoop As String = "Usp_GetPackageClientinfo @Request_ID=" & iRequest_Id.ToString & ",@mode=2,@Request_XML_Type=" & Lsequence.ToString
                                 Dim table = objDal.GetTableBySqlQuery(sSqlLoop, "tbl2ndpackage")
                                 ' Read only while every earlier holder succeeded, so the first
-                                ' failure stays in customerid; a missing row counts as Failed.
-                                If customerid = "SUCCESS" Then
-                                    customerid = "Failed"
+                                ' failure stays in strStatus; a missing row counts as Failed.
+                                If strStatus = "SUCCESS" Then
+                                    strStatus = "Failed"
                                     If table.Rows.Count > 0 Then
-                                        customerid = table.Rows(0)("Status").ToString()
-                                    Else
+                                        strStatus = table.Rows(0)("Status").ToString()
                                     End If
                                 End If
 
@@ -206,7 +205,7 @@ Public Class clsClientCreationFinacleXMLtransformation
                         ' Reached when the first row's custid was not SUCCESS, including when
                         ' there were no rows. The failure status is written now and again at the
                         ' end of the method.
-                        customerid = "Failed"
+                        strStatus = "Failed"
                         Dim sSqlStatus As String = "UspUpdateRequestStatus_clientinfo @Request_ID=" & iRequest_Id & ",@Request_Status=3,@RquestStatusDateTimeColumnName='Request_CompleteTime',@status='Failed'"
                         objDal.GetTableBySqlQuery(sSqlStatus, "tblStatusclientinfo")
                     End If
@@ -272,15 +271,15 @@ Public Class clsClientCreationFinacleXMLtransformation
 
             ' Only the exact text SUCCESS maps to Success. Failed, an empty string or any other
             ' status text maps to Failed.
-            If customerid = "SUCCESS" Then
-                customerid = "Success"
+            If strStatus = "SUCCESS" Then
+                strStatus = "Success"
             Else
-                customerid = "Failed"
+                strStatus = "Failed"
             End If
 
-            ' Writes status 3 with the Request_CompleteTime column. customerid is now either
+            ' Writes status 3 with the Request_CompleteTime column. strStatus is now either
             ' Success or Failed, so the quoted literal only ever holds one of those two values.
-            Dim sSqlStatu As String = "UspUpdateRequestStatus_clientinfo @Request_ID=" & iRequest_Id & ",@Request_Status=3,@RquestStatusDateTimeColumnName='Request_CompleteTime',@status='" & customerid & "'"
+            Dim sSqlStatu As String = "UspUpdateRequestStatus_clientinfo @Request_ID=" & iRequest_Id & ",@Request_Status=3,@RquestStatusDateTimeColumnName='Request_CompleteTime',@status='" & strStatus & "'"
             objDal.GetTableBySqlQuery(sSqlStatu, "tblStatusclientinfo")
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("Processing Complete : " & iRequest_Id & " in Client creation  RequestXmlTransformation: ", "", 0)
 
@@ -397,7 +396,7 @@ Public Class clsClientCreationFinacleXMLtransformation
                     sbFinacleSegment.Append("  </soapenv:Body>")
                     sbFinacleSegment.Append(" </soapenv:Envelope>")
 
-                Case Stage_Name.CustomerRequestResposne
+                Case Stage_Name.CustomerRequestResponse
 
                     sbFinacleSegment.Append(" <soapenv:Envelope xmlns:soapenv='http://schemas.xmlsoap.org/soap/envelope/' xmlns:web='http://webservice.fiusb.ci.infosys.com'>")
                     sbFinacleSegment.Append("  <soapenv:Header/>")
@@ -467,7 +466,7 @@ Public Class clsClientCreationFinacleXMLtransformation
         Catch ex As Exception
 
             CommonLib.clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestClientCreationXml: ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source)
-            CommonLib.clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestClientCreationXml: ", "", "", xmlDocFinacleRequest.OuterXml.ToString())
+            CommonLib.clsWriteErrorLog.WriteLogFilethrd("Error - CreateRequestClientCreationXml: ", "", "", xmlDocFinacleRequest.OuterXml)
 
             Throw ex
         End Try
@@ -637,22 +636,19 @@ Public Class clsClientCreationFinacleXMLtransformation
         ' exceptions are not rethrown; they become an error document built from the
         ' communication-failed code, so RequesXmlTransformation goes on to its database checks.
         Dim xmlDocFinacleResponse As New XmlDocument
-        Dim xmlFinacleResponse As New XmlDocument
         Dim objclsFinacleConnector As New clsFinacleConnector
         Try
-            CommonLib.clsWriteErrorLog.WriteLogFilethrd("Inside - GetResponseFromFinacleByInterfaceName-RequesXmlTransformation: requestid " & iRequest_Id.ToString & " type=" & type.ToString(), "", 0, xmlDocFinacleRequest.InnerXml.ToString())
+            CommonLib.clsWriteErrorLog.WriteLogFilethrd("Inside - GetResponseFromFinacleByInterfaceName-RequesXmlTransformation: requestid " & iRequest_Id.ToString & " type=" & type.ToString(), "", 0, xmlDocFinacleRequest.InnerXml)
             Select Case type
                 Case Stage_Name.ToGetCustID
                     xmlDocFinacleResponse = objclsFinacleConnector.GetFinacleResponseClientCreation(xmlDocFinacleRequest, xmlComeFromIntegra, xmlFinacleDefaultParam, iInterface_Mode, iRequest_Id, type, 3)
 
-                    xmlFinacleResponse = xmlDocFinacleResponse
-                Case Stage_Name.CustomerRequestResposne
+                Case Stage_Name.CustomerRequestResponse
                     xmlDocFinacleResponse = objclsFinacleConnector.GetFinacleResponseClientCreation(xmlDocFinacleRequest, xmlComeFromIntegra, xmlFinacleDefaultParam, iInterface_Mode, iRequest_Id, type, requestxmltype)
 
-                    xmlFinacleResponse = xmlDocFinacleResponse
             End Select
 
-            Return xmlFinacleResponse
+            Return xmlDocFinacleResponse
         Catch ex As Exception
             Dim strFinacleError As String = clsStaticParameter.ErrorRespCodeCommunicationFailed
             Return GenerateErrorXml(iInterface_Mode, strFinacleError)
@@ -683,9 +679,9 @@ Public Class clsClientCreationFinacleXMLtransformation
             xmlData = AddXMLNode(xmlDocFinacleRespToIntegraRes, xmlPathRoot, "Data", "")
             Dim strErrorDesc As String = ""
 
-            Dim imgFinacleNode As XmlNodeList = xmlDocFinacleResponse.GetElementsByTagName("ActCode")
-            If imgFinacleNode.Count > 0 Then
-                strErrorDesc = GetErrorDescByRespCode(imgFinacleNode.Item(0).InnerXml)
+            Dim xmlActCodeList As XmlNodeList = xmlDocFinacleResponse.GetElementsByTagName("ActCode")
+            If xmlActCodeList.Count > 0 Then
+                strErrorDesc = GetErrorDescByRespCode(xmlActCodeList.Item(0).InnerXml)
             End If
 
             chrStatus = GetStatusFinacleResponse(iInterface_Mode, xmlDocFinacleResponse)
@@ -742,9 +738,9 @@ Public Class clsClientCreationFinacleXMLtransformation
             xmlData = AddXMLNode(xmlDocFinacleRespToIntegraRes, xmlPathRoot, "Data", "")
             Dim strErrorDesc As String = ""
 
-            Dim imgFinacleNode As XmlNodeList = xmlDocFinacleResponse.GetElementsByTagName("ActCode")
-            If imgFinacleNode.Count > 0 Then
-                strErrorDesc = GetErrorDescByRespCode(imgFinacleNode.Item(0).InnerXml)
+            Dim xmlActCodeList As XmlNodeList = xmlDocFinacleResponse.GetElementsByTagName("ActCode")
+            If xmlActCodeList.Count > 0 Then
+                strErrorDesc = GetErrorDescByRespCode(xmlActCodeList.Item(0).InnerXml)
             End If
 
             chrStatus = GetStatusFinacleResponse(iInterface_Mode, xmlDocFinacleResponse)
@@ -805,9 +801,9 @@ Public Class clsClientCreationFinacleXMLtransformation
         ' Returns S only when the first ActCode element exists and its trimmed text is 000; a
         ' missing element or any other code gives F.
         Dim chrStatus As Char = "F"
-        Dim imgFinacleNode As XmlNodeList = xmlDocFinacleResponse.GetElementsByTagName("ActCode")
+        Dim xmlActCodeList As XmlNodeList = xmlDocFinacleResponse.GetElementsByTagName("ActCode")
 
-        If imgFinacleNode.Count > 0 AndAlso imgFinacleNode.Item(0).InnerText.Trim = "000" Then
+        If xmlActCodeList.Count > 0 AndAlso xmlActCodeList.Item(0).InnerText.Trim = "000" Then
             chrStatus = "S"
         End If
         Return chrStatus
@@ -820,10 +816,10 @@ Public Class clsClientCreationFinacleXMLtransformation
         Dim strRootNodeName As String = xmlDocfromIntegra.FirstChild.LocalName ' Returns Name of Root node e.g Request
         ' Puts the root element's local name in front of the given path, so root Request and path
         ' /Authentication/MMID give Request/Authentication/MMID. A path that matches nothing
-        ' leaves xnlNode as Nothing, and reading InnerXml then throws.
+        ' leaves xmlPathNode as Nothing, and reading InnerXml then throws.
         strNodePath = strRootNodeName & strNodePath
-        Dim xnlNode As XmlNode = xmlDocfromIntegra.SelectSingleNode(strNodePath)
-        Return xnlNode.InnerXml
+        Dim xmlPathNode As XmlNode = xmlDocfromIntegra.SelectSingleNode(strNodePath)
+        Return xmlPathNode.InnerXml
 
     End Function
 
